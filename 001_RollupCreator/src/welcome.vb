@@ -1,0 +1,158 @@
+Imports System.IO
+Imports System.text
+Public Class welcome
+	Private Sub SearchInfVer(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+		search1.ShowDialog()
+		infandverpath.Text = search1.SelectedPath
+	End Sub
+	
+	Private Sub SearchTarget(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+		search1.ShowDialog()
+		target.Text = search1.SelectedPath
+	End Sub
+	
+	Private Sub SearchRoot(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+		search1.ShowDialog()
+		rootfolder.Text = search1.SelectedPath
+	End Sub
+	
+	Private Sub StartButton(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+		Button2.Enabled = False
+		' Resume Next returns to the statement after the one that failed in this Sub, so an error
+		' inside work() still hides this form and shows the editor.
+		On Error GoTo error_handler
+		work()
+		Me.Hide()
+		edittext.Show()
+		' In quiet mode the build runs and the process ends without asking.
+		If cmdline.Contains("/rollup-quiet") Or cmdline.Contains("rollup-quiet") Then
+			edittext.Button4.PerformClick()
+			End
+		Else
+			edittext.Opacity = 100
+		End If
+
+		If MsgBox("Sofort erstellen?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+			edittext.Button4.PerformClick()
+		End If
+Exit Sub
+error_handler:
+		Dim er = New errorhandling(Err.GetException)
+
+		er.ShowDialog(Me)
+		er = Nothing
+		Resume Next
+	End Sub
+	
+	Private Sub welcome_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+		If File.Exists(Application.StartupPath & "\tmp.txt") Then DelFileIfExist(AppStartDir & "\tmp.txt")
+	End Sub
+
+	Private Sub welcome_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+		Dim order(My.Application.CommandLineArgs.Count - 1) As String
+		My.Application.CommandLineArgs.CopyTo(order, 0)
+		cmdline = LCase(Join(order))
+		If cmdline = Nothing Then cmdline = ""
+		AppStartDir = Application.StartupPath
+		Dim ordner As String = AppStartDir
+		SP = 2
+		NextSP = 3
+		' Drops the last seven characters of the startup path, e.g. "D:\pack\abcdef" becomes
+		' "D:\pack"; a path shorter than seven characters throws.
+		ordner = ordner.Remove(ordner.Length - 7, 7)
+		Try
+			' Takes the third character of the servicepack value, so "xx3" gives 3; a missing
+			' file, section or key falls back to 2.
+			SP = LCase(Val((New INIFile(ordner & "\entries.ini"))("general").getValue("servicepack").Chars(2)))
+		Catch ex As Exception
+			SP = 2
+		End Try
+		NextSP = SP + 1
+		If File.Exists(Application.StartupPath & "\rollupcreator.ini") Then
+			RollupName.Text = (New INIFile(AppStartDir & "\rollupcreator.ini"))("data").getValue("name")
+			version.Text = (New INIFile(AppStartDir & "\rollupcreator.ini"))("data").getValue("version")
+			infandverpath.Text = AppStartDir & "\inf-ver-files"
+			target.Text = AppStartDir
+			rootfolder.Text = ordner
+			If cmdline.Contains("/rollup-quiet") Or cmdline.Contains("rollup-quiet") Then Button2.PerformClick()
+		Else
+			target.Text = AppStartDir
+		End If
+	End Sub
+	
+	Private Sub work()
+		Dim tmpString As String
+		Dim infdateien() As String
+		Dim verdateien() As String
+		Dim alleini As INIFile
+		
+		Dim sendWriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(AppStartDir & "\tmp.txt", False, System.Text.Encoding.Default)
+        sendWriter.WriteLine("[Data]")
+        sendWriter.WriteLine("version=" & version.Text)
+        sendWriter.WriteLine("name=" & RollupName.Text)
+        sendWriter.Close()
+		sendWriter = Nothing
+		
+		If File.Exists(AppStartDir & "\rollupcreator.ini") Then
+            INIHelper.EditFiles(AppStartDir & "\tmp.txt", AppStartDir & "\rollupcreator.ini", "data", "data", INIHelper.tmode.replacesection, False, False, Nothing)
+        Else
+            ' On first run the temporary file becomes the settings file itself.
+            My.Computer.FileSystem.RenameFile(AppStartDir & "\tmp.txt", "rollupcreator.ini")
+        End If
+		
+		If File.Exists(AppStartDir & "\tmp.txt") Then DelFileIfExist(AppStartDir & "\tmp.txt")
+		' Recreated empty each run so section files from earlier runs don't remain.
+		If Directory.Exists(AppStartDir & "\sections") Then DelDirIfExist(AppStartDir & "\sections")
+		If Not Directory.Exists(AppStartDir & "\sections") Then Directory.CreateDirectory(AppStartDir & "\sections")
+
+		Dim verList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.VER")
+		ReDim verdateien(verList.Count - 1)
+		verList.CopyTo(verdateien, 0)
+		verList = Nothing
+		Dim infList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.INF")
+		ReDim infdateien(infList.Count - 1)
+		infList.CopyTo(infdateien, 0)
+		infList = Nothing
+		
+		alleini = New INIFile
+		
+		Dim ordner As String
+		For Each ordner In infdateien
+			alleini += New INIFile(ordner)
+		Next
+
+        For Nr As Integer = 0 To alleini.Count - 1
+            File.WriteAllText(AppStartDir & "\sections\" & alleini(Nr).Name & ".txt", alleini(Nr).getText(), System.Text.Encoding.Default)
+
+        Next
+		
+		tmpString = ""
+		For Each ordner In verdateien
+			Dim reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(ordner, System.Text.Encoding.Default)
+			Dim line As String
+			' The first line of each VER file is skipped.
+			reader.ReadLine()
+			While reader.EndOfStream <> True
+				line = LCase(reader.ReadLine())
+				' Lines are lowercased first, so the folder prefix matches in any case.
+				If line.StartsWith("sp" & SP & "qfe\") Then
+					Dim dateinameInf = line.Substring(0, line.IndexOf("="))
+
+
+					' Identical lines from several VER files are kept only once.
+					If Not tmpString.Contains(line) And File.Exists(rootfolder.Text & "\" & dateinameInf) Then
+                        Dim st As String = LCase(GetMD5(rootfolder.Text & "\" & dateinameInf))
+						' The checksum must be the 32 characters right after "="; the computed
+						' hash is lowercased because the line already is.
+						If st = line.Substring(line.IndexOf("=") + 1, 32) Then
+							tmpString &= line & ControlChars.CrLf
+						End If
+					End If
+				End If
+			End While
+			reader.Close()
+			reader = Nothing
+		Next
+		File.WriteAllText(AppStartDir & "\sections\update-ver.txt", tmpString)
+	End Sub
+End Class

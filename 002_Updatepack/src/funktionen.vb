@@ -1,0 +1,853 @@
+Imports System.IO
+Imports System.Text
+Imports System.Runtime.InteropServices
+Imports System.Runtime.CompilerServices
+Imports Microsoft.Win32
+
+Module funktionen
+
+    Public Const PBM_SETBKCOLOR As Integer = &H2001
+    Public Const PBM_SETBARCOLOR As Integer = &H409
+    Public tmp As Long
+
+    Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
+    Private Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Integer, ByRef lpExitCode As Integer) As Integer
+    Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As Integer
+    Public Declare Auto Function SendMessage Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+
+    Public errstep As String = ""           'Aktueller Schritt während Fehler aufter
+    Public returnpath As String = ""        'Update-Pfad
+    Public cmdline As String = ""           'Kommandozeilen-Modus
+    Public SP As Integer = 2                'Nächstes ServicePack
+    Public NextSP As Integer = 3            'Nach n Stunden nächstes ServicePack
+
+    Public ShellXRunning As Boolean = False
+    Public Function ShellX(ByVal PathName As String, Optional ByVal DoDebug As Boolean = False, Optional ByVal WindowStyle As AppWinStyle = AppWinStyle.Hide, Optional ByVal Events As Boolean = True) As Integer
+
+        Dim iProcID As Integer      'Die Prozess ID
+        Dim ProcHnd As Integer      'Das Handle des Prozesses
+        Dim rc As Integer
+
+        If DoDebug = True Then
+            ' The pause keeps a visible window open after the command, so its output can be read.
+            PathName &= " & pause "
+            WindowStyle = AppWinStyle.NormalFocus
+        End If
+
+        Const PROCESS_QUERY_INFORMATION As Integer = &H400
+
+        ' The whole line is wrapped in one more pair of quotes because cmd.exe /C removes the
+        ' outer pair, leaving inner quoted paths intact. Shell returns the process id used below.
+        iProcID = Shell("cmd.exe /C " & Chr(34) & PathName & Chr(34), WindowStyle)
+        My.Application.DoEvents()
+        ShellXRunning = True
+
+        ProcHnd = OpenProcess(PROCESS_QUERY_INFORMATION, True, iProcID)
+        ' Polls until the exit code is no longer STILL_ACTIVE. When Events is False, the UI does
+        ' not repaint while the command runs. The value returned is cmd.exe's exit code.
+        Do
+
+            If Events = True Then Application.DoEvents()
+            GetExitCodeProcess(ProcHnd, rc)
+        Loop Until rc <> 259                    'warten bis fertig
+        'STILL_ACTIVE = 259
+
+        CloseHandle(ProcHnd)
+        ShellXRunning = False
+        Return rc
+    End Function
+
+    Public Function GetOSVer() As String
+        GetOSVer = "Unknown Windows Version"
+        Dim osv As System.OperatingSystem = System.Environment.OSVersion()
+
+        With osv.Version
+            ' 5.0 is 2K, 5.1 is XP and 5.2 is 2K3. Any 6.x is reported as Vista.
+            Select Case .Major
+                Case 5
+                    If .Minor = 0 Then
+                        GetOSVer = "2K"
+                    ElseIf .Minor = 1 Then
+                        GetOSVer = "XP"
+                    ElseIf .Minor = 2 Then
+                        GetOSVer = "2K3"
+                    End If
+                Case 6
+                    GetOSVer = "Vista"
+            End Select
+        End With
+
+        ' For example, XP with "Service Pack 2" becomes "XPSP2".
+        If LCase(GetSPLevel).StartsWith("service pack") Then GetOSVer = GetOSVer & UCase(GetShortSPLevel())
+
+    End Function
+
+
+    Public Function GetSPLevel() As String
+        Dim spLevel As String = System.Environment.OSVersion.ServicePack
+        Return spLevel
+    End Function
+
+    ''' <summary>
+    ''' "Service Pack " is 13 characters, so "Service Pack 3" gives "sp3". Only the first digit is
+    ''' kept. No service pack gives "rtm".
+    ''' </summary>
+    Public Function GetShortSPLevel() As String
+        Dim SPString As String
+        Dim SPId As Integer = 0
+
+        If GetSPLevel.Length > 13 Then SPId = GetSPLevel.Remove(0, 13).Substring(0, 1)
+        SPString = "sp" & SPId
+        If SPString = "sp0" Then SPString = "rtm"
+
+        Return SPString
+
+    End Function
+
+    ''' <summary>
+    ''' mode 1 copies, mode 2 compresses only files whose compressed counterpart already exists in
+    ''' strPathTo and stages the others in \NEW\, mode 3 merges into the extracted cabinet folders,
+    ''' mode 4 moves over existing files only, and mode 5 compresses everything. Relative paths keep
+    ''' whatever follows strPathFrom, so both paths must agree on a trailing backslash.
+    ''' </summary>
+    Public Sub CopyOrCompressWithProgress(ByVal strPathFrom As String, ByVal strPathTo As String, ByVal mode As Integer, ByRef Caller As Object)
+        On Error GoTo ErrorHandler
+
+        Dim temp As Long, tmp As Long
+        Dim tmpstringarray() As String
+        Dim tmped As String
+        Dim justfilelist As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
+        justfilelist = My.Computer.FileSystem.GetFiles(strPathFrom, FileIO.SearchOption.SearchAllSubDirectories)
+        ' An empty source folder gives an empty array, a progress maximum of 0 and no iterations.
+        ReDim tmpstringarray(0 To justfilelist.Count - 1)
+        justfilelist.CopyTo(tmpstringarray, 0)
+        For temp = 0 To UBound(tmpstringarray)
+            tmpstringarray(temp) = Mid(tmpstringarray(temp), strPathFrom.Length + 1)            'Alles vor der Pfadangabe abschneiden
+        Next
+        Caller.pbar1.Maximum = UBound(tmpstringarray) + 1
+
+        'Kopieren
+        Caller.pbar1.Value = 0
+        errstep = "copycompress-01"
+        For temp = 0 To UBound(tmpstringarray)
+            If mode = 1 Then
+                '### Kopieren ###
+                errstep = "copycompress-02"
+                Caller.detail.Text = tmpstringarray(temp)
+                CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & tmpstringarray(temp))
+            ElseIf mode = 2 Then
+                '### Compression ###
+                errstep = "copycompress-03"
+                ' A four-character extension such as .dll is compressed to foo.dl_. A shorter
+                ' extension, or none, gets "_" appended. Longer extensions are skipped.
+                If Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length = 4 Then
+                    If File.Exists(strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_") Then
+                        Caller.detail.Text = tmpstringarray(temp)
+                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_""", False, , True)
+                    Else
+                        CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\NEW\" & tmpstringarray(temp))
+                    End If
+                ElseIf Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length <= 3 Then
+                    If File.Exists(strPathTo & tmpstringarray(temp) & "_") Then
+                        Caller.detail.Text = tmpstringarray(temp)
+                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & tmpstringarray(temp) & "_""", False, , True)
+                    Else
+                        CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\NEW\" & tmpstringarray(temp))
+                    End If
+                End If
+
+            ElseIf mode = 3 Then
+                errstep = "copycompress-04"
+                '###Integrieren###
+                Caller.detail.Text = "SP" & SP & ".CAB"
+                If File.Exists(strPathTo & "\SP" & SP & "TMP\" & tmpstringarray(temp)) Then
+                    ' The SP cabinet takes precedence: removing the DRIVERTMP copy first means the
+                    ' DRIVERTMP branch below no longer matches this file.
+                    DelFileIfExist(strPathTo & "\DRIVERTMP\" & tmpstringarray(temp))
+                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\SP" & SP & "TMP\" & tmpstringarray(temp))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                End If
+                Caller.detail.Text = "DRIVER.CAB"
+                If File.Exists(strPathTo & "\DRIVERTMP\" & tmpstringarray(temp)) Then
+                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\DRIVERTMP\" & tmpstringarray(temp))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                End If
+                Caller.detail.Text = "DEPLOY.CAB"
+                If File.Exists(strPathTo & "\DEPLOYTMP\" & tmpstringarray(temp)) Then
+                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\DEPLOYTMP\" & tmpstringarray(temp))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                End If
+                Caller.detail.Text = "MMSSETUP.CAB"
+                If File.Exists(strPathTo & "\MMSSETUPTMP\" & tmpstringarray(temp)) Then
+                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\MMSSETUPTMP\" & tmpstringarray(temp))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                End If
+            ElseIf mode = 4 Then
+                errstep = "copycompress-05"
+                '### Update ###
+                If File.Exists(strPathTo & tmpstringarray(temp)) Then
+                    Caller.detail.Text = tmpstringarray(temp)
+                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & tmpstringarray(temp))
+                    DelFileIfExist(strPathFrom & tmpstringarray(temp))
+                End If
+            ElseIf mode = 5 Then
+                errstep = "copycompress-06"
+                '###Compression von Update###
+                Caller.detail.Text = tmpstringarray(temp)
+                If Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length = 4 Then
+                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_""", False, , True)
+                ElseIf Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length <= 3 Then
+                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & tmpstringarray(temp) & "_""", False, , True)
+                End If
+            End If
+            errstep = "copycompress-07"
+            Caller.pbar1.Value = temp + 1
+            ' For example, 3 of 8 files gives 37.5, stored as 38 in the Long.
+            tmp = (Caller.pbar1.Value / Caller.pbar1.Maximum) * 100
+            Caller.stat.Text = tmp & " %"
+            My.Application.DoEvents()
+        Next
+
+        Exit Sub
+ErrorHandler:
+        Dim error2 As New errorhandling(Err.GetException)
+        error2.ShowDialog(Caller)
+        error2.Close()
+        ' After showing the error, processing continues with the next statement, so one failing
+        ' file does not stop the loop.
+        Resume Next
+    End Sub
+
+    ''' <summary>
+    ''' The target file is created before the request, so a failure leaves an empty or partial file
+    ''' and returns False.
+    ''' </summary>
+    Public Function Download(ByVal path_download As String, ByVal path_local As String) As Boolean
+        Download = False
+
+        Dim fs As New FileStream(path_local, FileMode.Create)
+
+        Try
+            Const size As Integer = 999
+            Dim b(size) As Byte
+            Dim r As Integer
+
+            Dim req As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(path_download)
+            Dim response As System.Net.HttpWebResponse = req.GetResponse()
+            Dim incomingStream As System.IO.Stream = req.GetResponse().GetResponseStream()
+
+            Dim i As Double = 0
+            Do
+                ' Reads at most 999 bytes per pass and stops when Read returns 0.
+                r = incomingStream.Read(b, 0, size)
+
+                fs.Write(b, 0, r)
+                My.Application.DoEvents()
+            Loop Until r <= 0
+            incomingStream.Close()
+            Download = True
+        Catch ex As Exception
+        Finally
+            fs.Close()
+
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Makes up to 10 attempts one second apart, then gives up without an error.
+    ''' </summary>
+    Public Sub DelDirIfExist(ByVal dir As String)
+        'L?schen
+        For x = 1 To 10
+            Try
+                If Directory.Exists(dir) = True Then
+                    DelTree(dir)
+                End If
+                Exit For
+            Catch ex As Exception
+                If x < 10 Then
+                    Sleep(1000)
+                End If
+            End Try
+        Next
+    End Sub
+
+    'L?schen eines Ordners mit allen Unterordnern
+    Public Sub DelTree(ByVal Pathname As String)
+        Dim ok As Boolean = True
+
+        Dim dirs, files As String
+        Dim fehler As New Collection
+
+        For Each dirs In My.Computer.FileSystem.GetDirectories(Pathname)
+            Try
+                DelTree(dirs)
+                My.Computer.FileSystem.DeleteDirectory(dirs, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+
+            Catch ex As System.Exception
+                ok = False
+
+            End Try
+        Next
+
+        If ok = True Then
+            For Each files In My.Computer.FileSystem.GetFiles(Pathname)
+                Try
+                    My.Computer.FileSystem.DeleteFile(files)
+
+                Catch ex As System.Exception
+                    ok = False
+                    fehler.Add(files)
+                End Try
+            Next
+        End If
+
+        If ok = True Then
+            Try
+                My.Computer.FileSystem.DeleteDirectory(Pathname, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+            Catch ex As System.Exception
+                ok = False
+            End Try
+        End If
+
+        If ok = False Then
+            For Each files In fehler
+                Try
+                    Dim attrs As IO.FileAttributes
+                    attrs = IO.File.GetAttributes(files)
+                    If attrs <> 0 Then _
+                        IO.File.SetAttributes(files, attrs And Not IO.FileAttributes.ReadOnly)
+                Catch ex As System.Exception
+                End Try
+            Next
+
+            Err.Raise(&H8004000D)
+        End If
+    End Sub
+
+    Public Sub DelFileIfExist(ByVal filename As String)
+        'L?schen
+        For x = 1 To 10
+            Try
+                If File.Exists(filename) = True Then
+                    ' Read-only is cleared first because DeleteFile fails on read-only files.
+                    If File.GetAttributes(filename) <> 0 Then File.SetAttributes(filename, File.GetAttributes(filename) And Not FileAttributes.ReadOnly)
+                    My.Computer.FileSystem.DeleteFile(filename)
+
+                End If
+                Exit For
+            Catch ex As Exception
+                If x < 10 Then
+                    Sleep(1000)
+                End If
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' DstPath may name a folder, either an existing one or one ending in "\", in which case the
+    ''' source file name is appended. Otherwise its parent folder is created. A missing source does
+    ''' nothing.
+    ''' </summary>
+    Public Sub CopyFileIfExist(ByVal SrcPath As String, ByVal DstPath As String)
+        If File.Exists(SrcPath) Then
+            Dim tmpBoolean As Boolean
+            If Directory.Exists(DstPath) Then
+                tmpBoolean = True
+            Else
+                If DstPath.EndsWith("\") Then
+                    Directory.CreateDirectory(DstPath)
+                    tmpBoolean = True
+                Else
+                    If Directory.Exists(DstPath.Remove(DstPath.LastIndexOf("\"))) = False Then Directory.CreateDirectory(DstPath.Remove(DstPath.LastIndexOf("\")))
+                    tmpBoolean = False
+                End If
+            End If
+            My.Application.DoEvents()
+            If tmpBoolean Then
+                If DstPath.EndsWith("\") = False Then DstPath &= "\"
+                DstPath &= Path.GetFileName(SrcPath)
+            End If
+            ' Deleting first lets the copy replace a read-only target.
+            DelFileIfExist(DstPath)
+            File.Copy(SrcPath, DstPath, True)
+
+        End If
+    End Sub
+
+    Public Sub CopyDirIfExist(ByVal SrcPath As String, ByVal DstPath As String)
+        ' Trailing backslashes make Substring(SrcPath.Length) a relative path with no leading
+        ' separator.
+        If SrcPath.EndsWith("\") = False Then SrcPath &= "\"
+        If DstPath.EndsWith("\") = False Then DstPath &= "\"
+        Dim tmpDir, tmpFile As String
+
+        If Directory.Exists(SrcPath) Then
+
+            ' Folders are created first so that empty ones are copied too.
+            For Each tmpDir In My.Computer.FileSystem.GetDirectories(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
+                If Directory.Exists(DstPath & tmpDir.Substring(SrcPath.Length)) = False Then Directory.CreateDirectory(DstPath & tmpDir.Substring(SrcPath.Length))
+            Next
+
+            For Each tmpFile In My.Computer.FileSystem.GetFiles(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
+                CopyFileIfExist(tmpFile, DstPath & tmpFile.Substring(SrcPath.Length))
+            Next
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Copy then delete, so the source survives if the copy throws.
+    ''' </summary>
+    Public Sub MoveFileIfExist(ByVal SrcPath As String, ByVal DstPath As String)
+        CopyFileIfExist(SrcPath, DstPath)
+        DelFileIfExist(SrcPath)
+    End Sub
+
+    Public Sub MoveDirIfExist(ByVal SrcPath As String, ByVal DstPath As String)
+        CopyDirIfExist(SrcPath, DstPath)
+        DelDirIfExist(SrcPath)
+    End Sub
+
+    Public Function formatVersion(ByVal Version As String) As String
+        ' Writes VersionNumber to 0000.0000.0000.0000
+        Try
+            formatVersion = ""
+            If Version = "" Then
+                formatVersion = "0.0.0.0"
+                Exit Function
+            End If
+            If Version.Contains(",") Then Version = Version.Replace(",", ".")   'vbHack (einige Versionen benutzen , statt . als Trennzeichen)
+            Dim tmp As String
+            For Each tmp In Version.Split(".")
+                formatVersion = formatVersion & Format(CInt(tmp), "0000") & "."
+            Next
+            formatVersion = formatVersion.Remove(formatVersion.Length - 1)
+        Catch ex As Exception
+            formatVersion = "0.0.0.0"
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reverses formatVersion: "0006.0000.2900.2180" becomes "6.0.2900.2180".
+    ''' </summary>
+    Public Function unformatVersion(ByVal Version As String) As String
+        'Macht . und 000 weg
+        unformatVersion = ""
+        Dim tmp As String
+        For Each tmp In Version.Split(".")
+            unformatVersion = unformatVersion & CInt(tmp) & "."
+        Next
+        unformatVersion = unformatVersion.Remove(unformatVersion.Length - 1)
+    End Function
+
+    Private Structure compFileInfo
+        Dim Name As String
+        Dim Compressed As Boolean
+        Dim Version As FileVersionInfo
+
+        ''' <summary>
+        ''' Name holds the real, uncompressed path. Filename shows the compressed form, with the
+        ''' last character replaced by "_", whenever Compressed is set.
+        ''' </summary>
+        Public Property Filename() As String
+            Get
+                If Compressed = False Or Name.Length = 0 Then Return Name
+                Return Name.Remove(Name.Length - 1) & "_"
+            End Get
+            Set(ByVal value As String)
+                If value.EndsWith("_") = False Then
+                    Name = value
+                    Compressed = False
+                ElseIf Compressed = True Then
+                    Name = value.Remove(value.Length - 1) & "?"
+                Else
+                    Name = value
+                End If
+            End Set
+        End Property
+
+    End Structure
+
+    ''' <summary>
+    ''' Requires a string registry Version with major part 7 or more, both DLLs present, and a
+    ''' FileBuildPart of at least 7 in mshtml.dll.
+    ''' </summary>
+    Public Function isIE7() As Boolean
+        'Checkt, ob die IE-Files vollst?ndig sind (IE7)
+        Dim IERegKey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Internet Explorer")
+        Dim version_info As Object
+        Dim version_type As RegistryValueKind
+        version_info = IERegKey.GetValue("Version", Nothing)
+        If Not version_info Is Nothing Then version_type = IERegKey.GetValueKind("Version")
+        IERegKey.Close()
+        IERegKey = Nothing
+        If version_info Is Nothing Then Return False
+        If version_type <> RegistryValueKind.String Then Return False
+        If version_info.Length = 0 Then Return False
+        If Val(version_info.split(".")(0)) < 7 Then Return False
+
+        Dim tmppath As String = Environment.GetEnvironmentVariable("WINDIR") & "\SYSTEM32\"
+        If File.Exists(tmppath & "ieframe.dll") = False Then Return False
+        If File.Exists(tmppath & "mshtml.dll") = False Then Return False
+        If FileVersionInfo.GetVersionInfo(tmppath & "mshtml.dll").FileBuildPart < 7 Then Return False
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' True if any one of these sections is present.
+    ''' </summary>
+    Public Function isEntriesIni(ByVal filename As String) As Boolean
+        With New INIFile(filename, Nothing, Nothing)
+            If .Contains("dosnet_files") Then GoTo trueexit
+            If .Contains("filenames") Then GoTo trueexit
+            If .Contains("txtsetup_dirs") Then GoTo trueexit
+            If .Contains("txtsetup_files") Then GoTo trueexit
+            If .Contains("txtsetup_fileflags") Then GoTo trueexit
+            If .Contains("sysoc") Then GoTo trueexit
+            If .Contains("txtsetup_remove") Then GoTo trueexit
+            If .Contains("dosnet_remove") Then GoTo trueexit
+            If .Contains("EditFile") Then GoTo trueexit
+            If .Contains("guirunonce") Then GoTo trueexit
+            If .Contains("addhive") Then GoTo trueexit
+            If .Contains("addreg") Then GoTo trueexit
+            If .Contains("delreg") Then GoTo trueexit
+            If .Contains("txtsetup_files_pro") Then GoTo trueexit
+            If .Contains("txtsetup_files_home") Then GoTo trueexit
+            If .Contains("dosnet_files_pro") Then GoTo trueexit
+            If .Contains("dosnet_files_home") Then GoTo trueexit
+        End With
+        Return False
+trueexit:
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Replaces the i386 copy of an update file, unless the i386 copy has a higher product version.
+    ''' The result keeps the compression state of the i386 file. If the file is not in i386, the
+    ''' setup sections of EntriesIni decide the state: "_x" on the matching line means uncompressed.
+    ''' </summary>
+    Public Sub FileVerCheck(ByVal Filename As String, Optional ByVal EntriesIni As String = "")
+        Dim tmpDir, tmpUpdate As compFileInfo
+        If Filename.EndsWith("_") Then
+            DelDirIfExist(returnpath & "\FILEVERCHECK\")
+            Directory.CreateDirectory(returnpath & "\FILEVERCHECK\")
+            tmpDir.Compressed = True
+            tmpDir.Filename = Filename
+            ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpDir.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
+            With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpDir.Name))
+                If .Count > 0 Then
+                    tmpDir.Compressed = True
+                    tmpDir.Name = .Item(0)
+                Else
+                    tmpDir.Compressed = False
+                    tmpDir.Name = tmpDir.Filename
+                End If
+            End With
+        Else
+            tmpDir.Compressed = False
+            tmpDir.Filename = Filename
+        End If
+        tmpDir.Version = FileVersionInfo.GetVersionInfo(tmpDir.Name)
+        tmpDir.Name = Path.GetFileName(tmpDir.Name)
+        ' This matches either the plain name or its compressed form, for example foo.dll or
+        ' foo.dl_.
+        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\", FileIO.SearchOption.SearchTopLevelOnly, tmpDir.Name, Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_")
+            If .Count > 0 Then
+                If .Item(0).EndsWith("_") Then
+                    DelDirIfExist(returnpath & "\FILEVERCHECK\")
+                    Directory.CreateDirectory(returnpath & "\FILEVERCHECK\")
+                    tmpUpdate.Compressed = True
+                    tmpUpdate.Filename = .Item(0)
+                    ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpUpdate.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
+                    With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpUpdate.Name))
+                        If .Count > 0 Then
+                            tmpUpdate.Compressed = True
+                            tmpUpdate.Name = .Item(0)
+                        Else
+                            tmpUpdate.Compressed = False
+                            tmpUpdate.Name = tmpUpdate.Filename
+                        End If
+                    End With
+                Else
+                    tmpUpdate.Compressed = False
+                    tmpUpdate.Filename = .Item(0)
+                End If
+                tmpUpdate.Version = FileVersionInfo.GetVersionInfo(tmpUpdate.Name)
+                tmpUpdate.Name = Path.GetFileName(tmpUpdate.Name)
+            ElseIf EntriesIni.Length > 0 Then
+                If File.Exists(EntriesIni) = True Then
+                    If isEntriesIni(EntriesIni) Then
+                        With New INIFile(EntriesIni, Nothing, Nothing)
+                            Dim tmpsection As INISection
+                            Dim i As Integer
+                            For Each sectionname As String In {"txtsetup_files", "txtsetup_files_pro", "txtsetup_files_home", "dosnet_files", "dosnet_files_pro", "dosnet_files_home"}
+                                tmpsection = .Item(sectionname)
+                                For i = 0 To tmpsection.Count - 1
+                                    If System.Text.RegularExpressions.Regex.IsMatch(tmpsection.Item(i), "D.{1,2}," & tmpDir.Name.Replace(".", "\.") & "|" & tmpDir.Name.Replace(".", "\.") & " ?=", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                                        If tmpsection.Item(i).Contains("_x") Then
+                                            tmpUpdate.Compressed = False
+                                            tmpUpdate.Filename = tmpDir.Name
+                                        Else
+                                            tmpUpdate.Compressed = True
+                                            tmpUpdate.Filename = Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_"
+                                        End If
+                                        ' Taking the update's own version makes the comparison
+                                        ' below equal, so the file is always added.
+                                        tmpUpdate.Version = tmpDir.Version
+                                        Exit For
+                                    End If
+                                Next
+                                tmpsection = Nothing
+                                If tmpUpdate.Name IsNot Nothing Then Exit For
+                            Next
+                        End With
+                    End If
+                End If
+            End If
+        End With
+        If tmpUpdate.Name IsNot Nothing Then
+            ' Both sides are padded so that a plain string comparison orders them like numbers.
+            ' Equal versions still replace the existing file.
+            If formatVersion(tmpDir.Version.ProductVersion) < formatVersion(tmpUpdate.Version.ProductVersion) Then
+                DelFileIfExist(Filename)
+                DelDirIfExist(returnpath & "\FILEVERCHECK\")
+                Exit Sub
+            End If
+
+            tmpUpdate.Filename = Path.Combine(returnpath & "\i386\", tmpUpdate.Filename)
+            tmpDir.Filename = Path.Combine(Path.GetDirectoryName(Filename), tmpDir.Filename)
+
+            DelFileIfExist(tmpUpdate.Filename)
+
+            If tmpUpdate.Compressed = tmpDir.Compressed Then
+                My.Computer.FileSystem.CopyFile(tmpDir.Filename, tmpUpdate.Filename)
+                DelFileIfExist(Filename)
+            ElseIf tmpUpdate.Compressed Then
+                ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & tmpDir.Filename & """  """ & tmpUpdate.Filename & """", False, , True)
+                DelFileIfExist(Filename)
+            Else
+                ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpDir.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\i386\" & Chr(34), False, , True)
+                DelFileIfExist(Filename)
+            End If
+        End If
+        DelDirIfExist(returnpath & "\FILEVERCHECK\")
+    End Sub
+    Public Function GetMD5(ByVal file As String) As String
+        GetMD5 = ""
+        Try
+            If IO.File.Exists(file) Then
+                ' FileMode.Open without an access argument asks for read-write, which a read-only
+                ' file refuses.
+                RSchreibschutz(file)
+                Dim oFS As FileStream = New FileStream(file, FileMode.Open)
+                Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
+                Dim Bytes As Byte() = MD5.ComputeHash(oFS)
+                oFS.Close()
+                Dim nByte As Byte
+                For Each nByte In Bytes
+                    ' Two uppercase hex digits per byte, 32 characters in all. A missing file or
+                    ' any error gives "".
+                    GetMD5 &= nByte.ToString("X").PadLeft(2, "0")
+                Next
+            End If
+        Catch ex As Exception
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' 33 is ReadOnly (1) plus Archive (32). Only that exact combination is cleared. Returns True
+    ''' if it changed anything.
+    ''' </summary>
+    Public Function RSchreibschutz(ByVal filename As String) As Boolean
+        If File.GetAttributes(filename) = "33" Then
+            File.SetAttributes(filename, File.GetAttributes(filename) And Not FileAttributes.ReadOnly)
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+    ''' <summary>
+    ''' Renumbers the svcpack catalogs by write date and deletes the rest. strDates is a comma list
+    ''' of "date count" pairs, where "*" means no date limit or no count limit. For each pair, up to
+    ''' count of the newest remaining catalogs written on or after date are renamed in sequence. Any
+    ''' further catalogs that are still on or after that date are deleted. Catalogs left over after
+    ''' the last pair are deleted too.
+    ''' </summary>
+    Public Sub catSort(ByVal strDates As String)
+        'L?schen-Liste
+        For Each tmpFile As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "??.CAT")
+            If Path.GetFileNameWithoutExtension(tmpFile) Like "[0-9A-Z][0-9A-Z]" Then
+                Exit Sub
+            End If
+        Next
+        For Each tmpFile As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "???.CAT")
+            If Path.GetFileNameWithoutExtension(tmpFile) Like "###" Then
+                Exit Sub
+            End If
+        Next
+
+        Dim deletedpacks As String = ""
+
+        If File.Exists(returnpath & "\i386\svcpack\KB900462.CAT") Then
+            DelFileIfExist(returnpath & "\i386\svcpack\KB900462.CAT")
+            deletedpacks = "KB900462.cat" & vbNewLine
+        End If
+
+        Dim tmpstringarray() As String
+        Dim tmp, tmped As Integer
+
+        'Liste mit Datum
+        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT")
+            'Liste mit Datum sortieren
+            ReDim tmpstringarray(0 To .Count - 1)
+            .CopyTo(tmpstringarray, 0)
+        End With
+        errstep = "catSort-01"
+        Dim tmpdate() As Date
+        ReDim tmpdate(tmpstringarray.GetUpperBound(0))
+        For tmped = 0 To tmpstringarray.GetUpperBound(0)
+            tmpdate(tmped) = My.Computer.FileSystem.GetFileInfo(tmpstringarray(tmped)).LastWriteTime
+        Next
+
+        errstep = "catSort-02"
+        For tmped = 0 To tmpstringarray.GetUpperBound(0)
+            tmpstringarray(tmped) = LCase(Path.GetFileNameWithoutExtension(tmpstringarray(tmped)))
+        Next
+
+        errstep = "catSort-03"
+        ' Sorting by date carries the names along with their dates. Both arrays are then reversed,
+        ' so index x is the same catalog in each, newest first.
+        Array.Sort(Of Date, String)(tmpdate, tmpstringarray)
+        Array.Reverse(tmpstringarray)
+        Array.Sort(Of Date)(tmpdate)
+        Array.Reverse(tmpdate)
+        errstep = "catSort-04"
+        Dim datelast As Date   'Immer 00:00
+        Dim datefile As Long
+        Dim x As Integer = 0
+        Dim y As Integer = 0
+        Dim z As Integer = 0
+        For Each tmpdates As String In Split(strDates, ",")
+            With Split(Trim(tmpdates), " ")
+                If .GetValue(0) = "*" Then
+                    ' Nothing is the smallest Date, so every catalog passes the date test.
+                    datelast = Nothing
+                Else
+                    ' The en-CA culture fixes how the date is read, whatever the user's locale.
+                    datelast = DateTime.Parse(.GetValue(0), System.Globalization.CultureInfo.CreateSpecificCulture("en-CA"))
+                End If
+                If .GetValue(1) = "*" Then
+                    datefile = -1
+                Else
+                    datefile = .GetValue(1)
+                End If
+            End With
+            errstep = "catSort-05"
+            y = 0
+            ' -1 stands for "*", which means no limit on count, so only the date ends this pair.
+            Do Until x > tmpstringarray.GetUpperBound(0) Or (Not datefile = -1 And y >= datefile)
+                If tmpdate(x) >= datelast Then
+                    If My.Forms.optionen.NewCatRename.Checked Then
+                        My.Computer.FileSystem.RenameFile(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", formatExplorer(z) & ".CAT")
+                    Else
+                        My.Computer.FileSystem.RenameFile(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", z.ToString("000") & ".CAT")
+                    End If
+                    x += 1
+                    y += 1
+                    ' z is not reset between pairs, so numbering carries on across all pairs
+                    ' without repeats.
+                    z += 1
+                Else
+                    Exit Do
+                End If
+            Loop
+            Do Until x > tmpstringarray.GetUpperBound(0) OrElse tmpdate(x) < datelast
+                DelFileIfExist(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat")
+                deletedpacks = deletedpacks & tmpstringarray(x) & ".cat" & vbNewLine
+                x += 1
+            Loop
+        Next
+        errstep = "catSort-06"
+        Do Until x > tmpstringarray.GetUpperBound(0)
+            DelFileIfExist(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat")
+            deletedpacks = deletedpacks & tmpstringarray(x) & ".cat" & vbNewLine
+            x += 1
+        Loop
+        errstep = "catSort-07"
+        ' deleted.txt is written only when something was deleted. It then includes KB900462.cat,
+        ' which is always removed first.
+        If deletedpacks.Length > 0 Then My.Computer.FileSystem.WriteAllText(returnpath & "\i386\svcpack\deleted.txt", deletedpacks, False)
+    End Sub
+
+    ''' <summary>
+    ''' Builds a two-character catalog name from a running number, in three ranges. Below 270 the
+    ''' digit is Value \ 27 and the letter comes from Value Mod 27, with 0 giving no letter and a
+    ''' "0" prefix instead: 0 is "00", 1 is "0A", 26 is "0Z", 27 is "01", 28 is "1A" and 269 is
+    ''' "9Z". From 270 to 359 the name is Value - 260, so 270 is "10" and 359 is "99". From 360 on,
+    ''' each block of 36 is one letter followed by 0-9 or A-Z: 360 is "A0", 370 is "AA" and 396 is
+    ''' "B0". From 1296 on, the first letter comes out empty.
+    ''' </summary>
+    Public Function formatExplorer(ByVal Value As Long) As String
+        If Value < 270 Then
+            If Value Mod 27 = 0 Then
+                formatExplorer = "0" & Value / 27
+            Else
+                errstep = "catFormat-01"
+                formatExplorer = Int(Value / 27) & Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", Value Mod 27, 1)
+            End If
+        ElseIf Value < 360 Then
+            formatExplorer = Value - 260
+        Else
+            errstep = "catFormat-02"
+            formatExplorer = Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", Int((Value - 360) / 36) + 1, 1)
+            If Value Mod 36 < 10 Then
+                errstep = "catFormat-03"
+                formatExplorer = formatExplorer & Value Mod 36
+            Else
+                errstep = "catFormat-04"
+                formatExplorer = formatExplorer & Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", Value Mod 36 - 9, 1)
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Writes svcpack.inf with the 5.1.2600 header and the catalogs in sortExplorer order, in
+    ''' uppercase and ASCII. [SetupHotfixesToRun] is left empty, and svcpack.txt is removed
+    ''' afterwards.
+    ''' </summary>
+    Public Sub WriteSvcpackINF()
+        errstep = "writeSvcpackINF"
+        Dim tmpArray() As String
+        Dim y As Integer
+        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT")
+            ReDim tmpArray(0 To .Count - 1)
+            .CopyTo(tmpArray, 0)
+        End With
+        Array.Sort(tmpArray, New sortExplorer)
+        errstep = "writeSvcpackINF-01"
+        Dim tmpwrite As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\svcpack.inf", False, System.Text.Encoding.ASCII)
+        tmpwrite.WriteLine("[Version]")
+        tmpwrite.WriteLine("Signature=""$Windows NT$""")
+        tmpwrite.WriteLine("MajorVersion=5")
+        tmpwrite.WriteLine("MinorVersion=1")
+        tmpwrite.WriteLine("BuildNumber=2600")
+        tmpwrite.WriteLine("")
+        tmpwrite.WriteLine("[SetupData]")
+        tmpwrite.WriteLine("CatalogSubDir=""\i386\svcpack""")
+        tmpwrite.WriteLine("")
+        tmpwrite.WriteLine("[ProductCatalogsToInstall]")
+        errstep = "writeSvcpackINF-05"
+        For y = 0 To UBound(tmpArray)
+            tmpwrite.WriteLine(UCase(Path.GetFileName(tmpArray(y))))
+        Next
+        tmpwrite.WriteLine("")
+        tmpwrite.WriteLine("[SetupHotfixesToRun]")
+
+        tmpwrite.Close()
+        tmpwrite = Nothing
+        DelFileIfExist(returnpath & "\svcpack.txt")
+    End Sub
+
+End Module
