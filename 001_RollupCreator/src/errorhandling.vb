@@ -9,7 +9,7 @@ Public Class errorhandling
     End Sub
 
     Private Sub errorhandling_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Me.Icon = welcome.Icon
+        Me.Icon = Application.OpenForms(0).Icon
     End Sub
     Public Sub New(ByVal Ex As Exception)
         InitializeComponent()

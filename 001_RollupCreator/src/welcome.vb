@@ -105,11 +105,11 @@ error_handler:
 		If Directory.Exists(AppStartDir & "\sections") Then DelDirIfExist(AppStartDir & "\sections")
 		If Not Directory.Exists(AppStartDir & "\sections") Then Directory.CreateDirectory(AppStartDir & "\sections")
 
-		Dim verList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.VER")
+		Dim verList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.VER", "*.ver")
 		ReDim verdateien(verList.Count - 1)
 		verList.CopyTo(verdateien, 0)
 		verList = Nothing
-		Dim infList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.INF")
+		Dim infList As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(infandverpath.Text, FileIO.SearchOption.SearchTopLevelOnly, "*.INF", "*.inf")
 		ReDim infdateien(infList.Count - 1)
 		infList.CopyTo(infdateien, 0)
 		infList = Nothing

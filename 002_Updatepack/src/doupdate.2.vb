@@ -28,7 +28,7 @@ Partial Public Class doupdate
         End If
         Select Case e.NewValue
             Case CheckState.Checked
-                Dim DependItems As INISection = New INIFile(Application.StartupPath & "\Updatepack.ini").Item("Hotfix.Files")
+                Dim DependItems As INISection = New INIFile(Application.StartupPath & "\Updatepack.ini").Section("Hotfix.Files")
                 ' Entries are comma-separated. Only those with a version part count, and the name
                 ' before "(" is the key, e.g. "a.dll(1.2)" gives "a.dll".
                 For Each Item As String In DependItems.getValue(CheckedListBox2.Items(e.Index)).Split(New Char() {","c})
@@ -75,7 +75,7 @@ Partial Public Class doupdate
                 ' This hotfix is removed from the dependents of every hotfix it pulled in. A
                 ' supplier left with no dependents may then be unchecked on request.
                 With New INIFile(Application.StartupPath & "\Updatepack.ini")
-                    Dim DependItems As INISection = .Item("Hotfix.Files")
+                    Dim DependItems As INISection = .Section("Hotfix.Files")
                     For Each Item As String In DependItems.getValue(CheckedListBox2.Items(e.Index)).Split(New Char() {","c})
                         If Item.IndexOf(")") <> -1 Then
                             Item = Item.Substring(0, Item.IndexOf("("))
@@ -123,11 +123,11 @@ err:
         If File.Exists(Application.StartupPath & "\Updatepack.ini") Then
             Dim ini As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini")
             Dim BoxText, FileName, FileVersion As String
-            BoxText = ini.Item("Descriptions").getValue(CheckedListBox3.SelectedItem)
+            BoxText = ini.Section("Descriptions").getValue(CheckedListBox3.SelectedItem)
             Label13.Text = BoxText
             Label14.Text = "Beschreibung des Updates " & CheckedListBox3.SelectedItem & ":"
             ListView2.Items.Clear()
-            For Each Item As String In ini.Item("Hotfix.Files").getValue(CheckedListBox3.SelectedItem).Split(New Char() {","c})
+            For Each Item As String In ini.Section("Hotfix.Files").getValue(CheckedListBox3.SelectedItem).Split(New Char() {","c})
                 FileName = Item
                 FileVersion = ""
                 If FileName.EndsWith(")") Then

@@ -101,7 +101,7 @@ Partial Public Class doupdate
             Application.DoEvents()
         Next
         ' The registry file is written once, after every unchecked hotfix has been processed.
-        RegFile.writeToFile(Nothing)
+        RegFile.writeToFile()
         iniSec = Nothing
 
         ' First build the set of every file named by any hotfix. The loop that follows then takes
@@ -147,7 +147,7 @@ Partial Public Class doupdate
             Next
             DelFileIfExist(returnpath & "\SERETMP\" & filename)
         Next
-        EntryIni_Obj.writeToFile(Nothing)
+        EntryIni_Obj.writeToFile()
         EntryIni_Obj = Nothing
         Application.DoEvents()
         ' Catalog files are usually named after the hotfix. The branches below list the exceptions

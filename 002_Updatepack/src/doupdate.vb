@@ -37,7 +37,7 @@ Partial Public Class doupdate
     ''' Keyed by file name. Each entry holds the FixFile of the hotfix that brings the highest
     ''' version of that file.
     ''' </summary>
-    Private newFixes As Collection
+    Private newFixes As New Collection
     ''' <summary>
     ''' One Collection per hotfix in CheckedListBox2. It is sized only after Updatepack.ini has been
     ''' read.

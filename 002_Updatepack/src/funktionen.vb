@@ -583,7 +583,7 @@ trueexit:
                             Dim tmpsection As INISection
                             Dim i As Integer
                             For Each sectionname As String In {"txtsetup_files", "txtsetup_files_pro", "txtsetup_files_home", "dosnet_files", "dosnet_files_pro", "dosnet_files_home"}
-                                tmpsection = .Item(sectionname)
+                                tmpsection = .Section(sectionname)
                                 For i = 0 To tmpsection.Count - 1
                                     If System.Text.RegularExpressions.Regex.IsMatch(tmpsection.Item(i), "D.{1,2}," & tmpDir.Name.Replace(".", "\.") & "|" & tmpDir.Name.Replace(".", "\.") & " ?=", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                                         If tmpsection.Item(i).Contains("_x") Then
