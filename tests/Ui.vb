@@ -47,6 +47,7 @@ Friend Module Ui
             If Not f.Visible OrElse Not f.Modal Then Continue For
             If f.GetType.Name = "errorhandling" Then
                 Seen.Add("error: " & f.Controls("TextBox1").Text)
+                Console.WriteLine(Seen(Seen.Count - 1))
                 CType(f.Controls("Button2"), Button).PerformClick()
             ElseIf f.GetType.Name.Contains("MessageBox") Then
                 Dim texts As String = f.Text

@@ -334,7 +334,7 @@ ErrorHandler:
                 If File.Exists(filename) = True Then
                     ' Read-only is cleared first because DeleteFile fails on read-only files.
                     If File.GetAttributes(filename) <> 0 Then File.SetAttributes(filename, File.GetAttributes(filename) And Not FileAttributes.ReadOnly)
-                    My.Computer.FileSystem.DeleteFile(filename)
+                    File.Delete(filename)
 
                 End If
                 Exit For
@@ -361,7 +361,7 @@ ErrorHandler:
                     Directory.CreateDirectory(DstPath)
                     tmpBoolean = True
                 Else
-                    If Directory.Exists(DstPath.Remove(DstPath.LastIndexOf("\"))) = False Then Directory.CreateDirectory(DstPath.Remove(DstPath.LastIndexOf("\")))
+                    If Directory.Exists(DstPath.Remove(DstPath.LastIndexOfAny("\/".ToCharArray()))) = False Then Directory.CreateDirectory(DstPath.Remove(DstPath.LastIndexOfAny("\/".ToCharArray())))
                     tmpBoolean = False
                 End If
             End If
@@ -750,9 +750,9 @@ trueexit:
             Do Until x > tmpstringarray.GetUpperBound(0) Or (Not datefile = -1 And y >= datefile)
                 If tmpdate(x) >= datelast Then
                     If My.Forms.optionen.NewCatRename.Checked Then
-                        My.Computer.FileSystem.RenameFile(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", formatExplorer(z) & ".CAT")
+                        Rename(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", returnpath & "\i386\svcpack\" & formatExplorer(z) & ".CAT")
                     Else
-                        My.Computer.FileSystem.RenameFile(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", z.ToString("000") & ".CAT")
+                        Rename(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", returnpath & "\i386\svcpack\" & z.ToString("000") & ".CAT")
                     End If
                     x += 1
                     y += 1
