@@ -203,4 +203,89 @@ Public Class UpdatepackTests
         Assert.DoesNotContain("extra.dll", Read("entries.ini"))
         Assert.Equal(2, Directory.GetFiles(Pack & "/xpsrc/I386/svcpack", "*.CAT").Length)
     End Sub
+    <Fact>
+    Public Sub FolderOnCommandLineRunsAutomaticIntegrationAndEnds()
+        MakePack()
+        MakeSource()
+        Put("xpsrc\inifiles.txt", "[dosnet_files]", "d1,newfile.dll", "[txtsetup_files]", "newfile.dll = 1,,,,,,,2,0,0", "[sysoc]", "new=1", "[GUIRUNONCE]", "cmd /c echo auto")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", Pack & "/Updatepack.exe " & Pack & "/xpsrc") With {.UseShellExecute = False})
+        Assert.True(p.WaitForExit(180000))
+        Assert.Contains("ntdll new", CabText("xpsrc\I386\NTDLL.DL_"))
+        Assert.Contains("d1,newfile.dll", Read("xpsrc\I386\dosnet.inf"))
+        Assert.Contains("new=1", CabText("xpsrc\I386\sysoc.in_"))
+        Assert.Contains("cmd /c echo auto", Read("xpsrc\I386\serepack.bat"))
+        Assert.Contains("serepack.bat", Read("xpsrc\I386\winnt.sif"))
+        Assert.Contains("deploy", CabText("xpsrc\SUPPORT\TOOLS\deploy.cab"))
+        Assert.True(File.Exists(Pack & "/xpsrc/I386/svcpack/000.CAT"))
+        Assert.False(Directory.Exists(Pack & "/xpsrc/SERETMP") OrElse Directory.Exists(Pack & "/xpsrc/DEPLOYTMP"))
+    End Sub
+    Private Sub Drop(ByVal d As doupdate, ParamArray files() As String)
+        CallPrivate(d, "ListView3_DragDrop", d.ListView3, New DragEventArgs(New DataObject("FileDrop", files), 0, 0, 0, DragDropEffects.Link, DragDropEffects.Link))
+    End Sub
+
+    <Fact>
+    Public Sub AddonsAreAddedOnceRefusedByFormatAndRemoved()
+        MakePack()
+        Clear("addons")
+        Clear("xpsrc")
+        Put("addons\a\entries_a.ini", "[general]", "title=Addon A", "version=1.2", "website=http://addon.example/a", "[dosnet_files]", "d1,addon.dll")
+        Put("addons\b\entries_b.ini", "[general]", "title=Addon B", "version=2.0", "website=http://addon.example/b", "[txtsetup_files]", "b.dll = 1,,,,,,,2,0,0")
+        Put("addons\c.txt", "no addon")
+        Process.Start("7z", "a -bd " & Pack & "/addons/a.7z " & Pack & "/addons/a/entries_a.ini").WaitForExit()
+        Process.Start("7z", "a -bd " & Pack & "/addons/b.zip " & Pack & "/addons/b/entries_b.ini").WaitForExit()
+        Seen.Clear()
+        Run(Sub()
+                Dim d As doupdate = Wizard()
+                funktionen.returnpath = Pack & "/xpsrc"
+                Drop(d, Pack & "/addons/a.7z", Pack & "/addons/b.zip")
+                Assert.Equal(2, d.ListView3.Items.Count)
+                Assert.Equal({"Addon A", "1.2", "http://addon.example/a"}, {d.ListView3.Items(0).Text, d.ListView3.Items(0).SubItems(1).Text, d.ListView3.Items(0).SubItems(3).Text})
+                Assert.EndsWith(" MB", d.ListView3.Items(1).SubItems(2).Text)
+                Drop(d, Pack & "/addons/a.7z", Pack & "/addons/c.txt")
+                Assert.Equal(2, d.ListView3.Items.Count)
+                d.TabControl1.SelectTab(3)
+                d.ListView3.Items(0).Selected = True
+                d.remove.PerformClick()
+                Assert.Equal({"Addon B"}, d.ListView3.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).ToArray())
+                d.Hide()
+            End Sub)
+        Assert.Contains(Seen, Function(s) s.Contains("a.7z"" wird bereits integriert"))
+        Assert.Contains(Seen, Function(s) s.Contains("kein gültiges Addon-Format"))
+        Assert.False(Directory.Exists(Pack & "/xpsrc/ADDONSTMP/a"))
+        Assert.True(File.Exists(Pack & "/xpsrc/ADDONSTMP/b/entries_b.ini"))
+    End Sub
+
+    <Fact>
+    Public Sub InstallRunsRollupCreatorOnCheckedUpdatesAndUpdateExe()
+        MakePack()
+        Clear("update\inf-ver-files")
+        Put("update\rollupcreator.ini", "[data]", "name=Rollup", "version=1")
+        For Each kb As String In {"KB300001", "KB300002", "KB300003"}
+            Put("SP2QFE\" & kb & ".dll", kb)
+            Put("update\inf-ver-files\" & kb & ".inf", "[" & kb & ".Files]", kb & ".dll")
+            Put("update\inf-ver-files\" & kb & ".ver", "[SourceFileInfo]", "sp2qfe\" & kb & ".dll=" & Md5("SP2QFE\" & kb & ".dll") & ",1.0,2")
+        Next
+        File.Delete(Pack & "/update/update.log")
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Updates\Windows XP\SP3\KB300003").Close()
+        Run(Sub()
+                Dim d As doupdate = Wizard()
+                d.TabControl1.SelectTab(2)
+                Assert.Equal({"KB300001", "KB300002"}, d.CheckedListBox3.Items.Cast(Of String).OrderBy(Function(x) x).ToArray())
+                d.CheckedListBox3.SetItemChecked(0, True)
+                d.CheckedListBox3.SetItemChecked(1, True)
+                d.Button8.PerformClick()
+                d.Hide()
+            End Sub)
+        Dim inf As String = Read("update\update_SP2QFE.inf")
+        Assert.Contains("[KB300001.Files]", inf)
+        Assert.Contains("[KB300002.Files]", inf)
+        Assert.DoesNotContain("KB300003", inf & Read("update\update.ver"))
+        Assert.Contains("sp2qfe\kb300002.dll=", Read("update\update.ver"))
+        Assert.Equal(6, Directory.GetFiles(Pack & "/update/inf-ver-files").Length)
+        For i As Integer = 1 To 50
+            If File.Exists(Pack & "/update/update.log") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Contains("update.ver: sp2qfe\kb300001.dll", Read("update\update.log"))
+    End Sub
 End Class
