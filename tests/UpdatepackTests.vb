@@ -154,18 +154,24 @@ Public Class UpdatepackTests
         Assert.False(Directory.Exists(Pack & "/xpsrc/SERETMP") OrElse Directory.Exists(Pack & "/xpsrc/SP2TMP") OrElse Directory.Exists(Pack & "/xpsrc/DEPLOYTMP"))
     End Sub
 
+    ' A fresh wizard on xpsrc, with or without option S0063, after its Start button.
+    Private Function StartOnSource(ByVal chooseHotfixes As Boolean) As doupdate
+        Dim d As doupdate = Wizard()
+        UpForms.Forms.optionen.S0063.Checked = chooseHotfixes
+        d.ComboBox1.Items.Add(Pack & "/xpsrc")
+        d.ComboBox1.SelectedIndex = 0
+        d.Button5.Enabled = True
+        d.Button5.PerformClick()
+        Return d
+    End Function
+
     <Fact>
     Public Sub StartIntegratesStraightOn()
         MakePack()
         MakeSource()
         Seen.Clear()
         Run(Sub()
-                Dim d As doupdate = Wizard()
-                UpForms.Forms.optionen.S0063.Checked = False
-                d.ComboBox1.Items.Add(Pack & "/xpsrc")
-                d.ComboBox1.SelectedIndex = 0
-                d.Button5.Enabled = True
-                d.Button5.PerformClick()
+                Dim d As doupdate = StartOnSource(False)
                 AssertIntegrated(d)
                 Assert.True(d.Button6.Enabled)
                 d.Hide()
@@ -181,12 +187,7 @@ Public Class UpdatepackTests
         MakeSource()
         Seen.Clear()
         Run(Sub()
-                Dim d As doupdate = Wizard()
-                UpForms.Forms.optionen.S0063.Checked = True
-                d.ComboBox1.Items.Add(Pack & "/xpsrc")
-                d.ComboBox1.SelectedIndex = 0
-                d.Button5.Enabled = True
-                d.Button5.PerformClick()
+                Dim d As doupdate = StartOnSource(True)
                 Assert.Equal(1, d.TabControl1.SelectedIndex)
                 d.Button7.PerformClick()
                 Assert.Contains(Seen, Function(s) s.Contains("mindestens 1 Update"))
