@@ -147,6 +147,9 @@ Public Class UpdatepackTests
         Assert.Contains("sp file new", CabText("xpsrc\I386\SP2.CAB"))
         Assert.True(File.Exists(Pack & "/xpsrc/I386/newfile.dl_") OrElse File.Exists(Pack & "/xpsrc/I386/NEWFILE.DL_"))
         Assert.Contains("d1,newfile.dll", Read("xpsrc\I386\dosnet.inf"))
+        Assert.Contains("d1,addon.dll", Read("xpsrc\I386\dosnet.inf"))
+        Assert.Contains("addon", CabText("xpsrc\I386\addon.dl_"))
+        Assert.False(Directory.Exists(Pack & "/xpsrc/ADDONSTMP"))
         Assert.Contains("newfile.dll=1,,,,,,,2,0,0", Read("xpsrc\I386\txtsetup.sif"))
         Assert.Contains("cmd /c echo hi", Read("xpsrc\I386\serepack.bat"))
         Assert.Contains("serepack.bat", Read("xpsrc\I386\winnt.sif"))
@@ -154,12 +157,17 @@ Public Class UpdatepackTests
         Assert.False(Directory.Exists(Pack & "/xpsrc/SERETMP") OrElse Directory.Exists(Pack & "/xpsrc/SP2TMP") OrElse Directory.Exists(Pack & "/xpsrc/DEPLOYTMP"))
     End Sub
 
-    ' A fresh wizard on xpsrc, with or without option S0063, after its Start button.
+    ' A fresh wizard on xpsrc with add-on x, with or without option S0063, after its Start button.
     Private Function StartOnSource(ByVal chooseHotfixes As Boolean) As doupdate
+        Clear("addons")
+        Put("addons\x\entries_x.ini", "[general]", "title=X", "[dosnet_files]", "d1,addon.dll", "[txtsetup_files]", "addon.dll = 1,,,,,,,2,0,0")
+        Put("addons\x\addon.dll", "addon")
+        Process.Start("7z", "a -bd " & Pack & "/addons/x.7z " & Pack & "/addons/x/*").WaitForExit()
         Dim d As doupdate = Wizard()
         UpForms.Forms.optionen.S0063.Checked = chooseHotfixes
         d.ComboBox1.Items.Add(Pack & "/xpsrc")
         d.ComboBox1.SelectedIndex = 0
+        Drop(d, Pack & "/addons/x.7z")
         d.Button5.Enabled = True
         d.Button5.PerformClick()
         Return d

@@ -17,7 +17,7 @@ cp "$pack/RollupCreator.exe" "$pack/libkernel32.so" "$pack/update/"
 cp "$here/stubs/update.exe" "$pack/update/"
 cp "$here/stubs/7z.exe" "$pack/Other/"
 cp -r "$here/stubs/registry/." "$work/registry/"
-export PATH="$here/stubs:$PATH" MONO_IOMAP=all MONO_REGISTRY_PATH="$work/registry" XDG_OPEN_LOG="$work/xdg-open.log"
+export PATH="$here/stubs:$PATH" MONO_IOMAP=all MONO_REGISTRY_PATH="$work/registry"
 set +e
 cd "$pack"
 xvfb-run -a mono "$pack/xunit.console.exe" "$pack/Tests.dll" -noappdomain -parallel none -xml "$work/result.xml" "$@"

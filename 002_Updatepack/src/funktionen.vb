@@ -536,7 +536,7 @@ trueexit:
             tmpDir.Compressed = True
             tmpDir.Filename = Filename
             ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpDir.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
-            With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpDir.Name))
+            With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpDir.Name), LCase(Path.GetFileName(tmpDir.Name)), UCase(Path.GetFileName(tmpDir.Name)))
                 If .Count > 0 Then
                     tmpDir.Compressed = True
                     tmpDir.Name = .Item(0)
@@ -552,8 +552,8 @@ trueexit:
         tmpDir.Version = FileVersionInfo.GetVersionInfo(tmpDir.Name)
         tmpDir.Name = Path.GetFileName(tmpDir.Name)
         ' This matches either the plain name or its compressed form, for example foo.dll or
-        ' foo.dl_.
-        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\", FileIO.SearchOption.SearchTopLevelOnly, tmpDir.Name, Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_")
+        ' foo.dl_, also in capitals as an XP source names them (Mono matches wildcards by case).
+        With My.Computer.FileSystem.GetFiles(returnpath & "\I386\", FileIO.SearchOption.SearchTopLevelOnly, tmpDir.Name, Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_", UCase(tmpDir.Name), UCase(Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_"))
             If .Count > 0 Then
                 If .Item(0).EndsWith("_") Then
                     DelDirIfExist(returnpath & "\FILEVERCHECK\")
@@ -561,7 +561,7 @@ trueexit:
                     tmpUpdate.Compressed = True
                     tmpUpdate.Filename = .Item(0)
                     ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpUpdate.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
-                    With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpUpdate.Name))
+                    With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpUpdate.Name), LCase(Path.GetFileName(tmpUpdate.Name)), UCase(Path.GetFileName(tmpUpdate.Name)))
                         If .Count > 0 Then
                             tmpUpdate.Compressed = True
                             tmpUpdate.Name = .Item(0)
