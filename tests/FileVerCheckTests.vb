@@ -22,10 +22,6 @@ Public Class FileVerCheckTests
         Return Md5("fvc/out/" & Path.GetFileName(Directory.GetFiles(Pack & "/fvc/out")(0)))
     End Function
 
-    Private Function MonoMd5(ByVal file As String) As String
-        Return BitConverter.ToString(Security.Cryptography.MD5.Create().ComputeHash(IO.File.ReadAllBytes(file))).Replace("-", "").ToLower()
-    End Function
-
     <Fact>
     Public Sub NewerVersionReplacesI386CopyInItsCompression()
         Clear("fvc")
@@ -41,9 +37,9 @@ Public Class FileVerCheckTests
                     funktionen.FileVerCheck(Pack & "/fvc/upd/" & f)
                 Next
             End Sub)
-        Assert.Equal(MonoMd5(Newer), CabMd5("I386/NEWER.DL_"))
-        Assert.Equal(MonoMd5(Newer), Md5("fvc/I386/OLDER.DLL"))
-        Assert.Equal(MonoMd5(Newer), Md5("fvc/I386/CMP.DLL"))
+        Assert.Equal(Md5(Newer), CabMd5("I386/NEWER.DL_"))
+        Assert.Equal(Md5(Newer), Md5("fvc/I386/OLDER.DLL"))
+        Assert.Equal(Md5(Newer), Md5("fvc/I386/CMP.DLL"))
         Assert.Empty(Directory.GetFiles(Pack & "/fvc/upd"))
         Assert.False(Directory.Exists(Pack & "/fvc/FILEVERCHECK"))
     End Sub

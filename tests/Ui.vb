@@ -85,6 +85,7 @@ Friend Module Ui
         Return File.ReadAllText(Path.Combine(Pack, relative.Replace("\", "/"))).Replace(vbCr, "").TrimStart(ChrW(&HFEFF))
     End Function
 
+    ' The MD5 of a file below the pack folder, or of one given by its full path.
     Public Function Md5(ByVal relative As String) As String
         Using s As Stream = File.OpenRead(Path.Combine(Pack, relative.Replace("\", "/")))
             Return BitConverter.ToString(Security.Cryptography.MD5.Create().ComputeHash(s)).Replace("-", "").ToLower()

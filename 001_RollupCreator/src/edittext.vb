@@ -5,12 +5,17 @@ Public Class edittext
 
 	Private Sub edittext_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 		Me.Icon = welcome.Icon
-		Dim sectionFiles() As String = Directory.GetFiles(AppStartDir & "\sections", "*.txt")
-		Array.Sort(sectionFiles)
-		For Each sectionFile As String In sectionFiles
+		For Each sectionFile As String In SectionFiles()
 			ListBox1.Items.Add(Path.GetFileName(sectionFile))
 		Next
 	End Sub
+
+	' The section files in name order.
+	Private Function SectionFiles() As String()
+		Dim files() As String = Directory.GetFiles(AppStartDir & "\sections", "*.txt")
+		Array.Sort(files)
+		Return files
+	End Function
 
 	Private Sub SaveShown()
 		If shownFile <> "" Then File.WriteAllText(shownFile, TextBox1.Text, System.Text.Encoding.Default)
@@ -25,9 +30,7 @@ Public Class edittext
 	Private Sub Build(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
 		SaveShown()
 		Dim rollup As New INIFile
-		Dim sectionFiles() As String = Directory.GetFiles(AppStartDir & "\sections", "*.txt")
-		Array.Sort(sectionFiles)
-		For Each sectionFile As String In sectionFiles
+		For Each sectionFile As String In SectionFiles()
 			If LCase(Path.GetFileName(sectionFile)) <> "update-ver.txt" Then
 				rollup(Path.GetFileNameWithoutExtension(sectionFile)).setText(File.ReadAllText(sectionFile, System.Text.Encoding.Default).Replace(vbCrLf, vbCr).Replace(vbLf, vbCr).TrimEnd(vbCr))
 			End If
