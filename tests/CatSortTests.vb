@@ -19,10 +19,10 @@ Public Class CatSortTests
 
     <Fact>
     Public Sub PairsKeepNewestUpToCountAndDeleteTheRest()
-        MakeCatalogs("A.CAT", "2021-06-01", "B.CAT", "2021-01-01", "C.CAT", "2019-01-01", "D.CAT", "2018-01-01", "KB900462.CAT", "2022-01-01")
+        MakeCatalogs("a.cat", "2021-06-01", "B.CAT", "2021-01-01", "C.CAT", "2019-01-01", "D.CAT", "2018-01-01", "KB900462.CAT", "2022-01-01")
         Run(Sub() funktionen.catSort("2020-01-01 1, * 1"))
         Assert.Equal({"000.CAT", "001.CAT"}, Catalogs())
-        Assert.Equal("A.CAT", Read("cats\I386\svcpack\000.CAT").Trim())
+        Assert.Equal("a.cat", Read("cats\I386\svcpack\000.CAT").Trim())
         Assert.Equal("C.CAT", Read("cats\I386\svcpack\001.CAT").Trim())
         Assert.Equal("KB900462.cat" & vbLf & "b.cat" & vbLf & "d.cat" & vbLf, Read("cats\I386\svcpack\deleted.txt"))
     End Sub

@@ -92,4 +92,18 @@ Public Class RollupCreatorTests
         Assert.Contains(Seen, Function(s) s.Contains("Sofort erstellen?"))
         Assert.True(File.Exists(Pack & "/update/rollup.ver"))
     End Sub
+
+    <Fact>
+    Public Sub ClosingTheEditorClosesTheStartWindowWhichRemovesTmpTxt()
+        Run(Sub()
+                ' Loading the start window makes the runner's folder, the pack folder, its own.
+                Dim w As welcome = Global.RollupCreator.My.MyProject.Forms.welcome
+                w.Show()
+                w.Hide()
+                Put("tmp.txt", "left over")
+                CallPrivate(Global.RollupCreator.My.MyProject.Forms.edittext, "edittext_FormClosed", Nothing, New FormClosedEventArgs(CloseReason.UserClosing))
+                Assert.True(w.IsDisposed)
+            End Sub)
+        Assert.False(File.Exists(Pack & "/tmp.txt"))
+    End Sub
 End Class

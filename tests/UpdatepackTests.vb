@@ -23,8 +23,8 @@ Public Class UpdatepackTests
     ' An XP source with SP2: compressed files, cabinets and setup lists.
     Private Sub MakeSource()
         Clear("xpsrc")
-        Put("xpsrc\win51", "")
-        Put("xpsrc\win51ip.SP2", "")
+        Put("xpsrc\WIN51", "")
+        Put("xpsrc\WIN51IP.SP2", "")
         Put("xpsrc\I386\txtsetup.sif", "[WinntDirectories]", "1 = ""\""", "[SourceDisksFiles]", "ntdll.dll = 1,,,,,,,2,0,0", "[FileFlags]")
         Put("xpsrc\I386\dosnet.inf", "[Files]", "d1,ntdll.dll")
         Put("xpsrc\I386\ntdll.dll", "ntdll old")

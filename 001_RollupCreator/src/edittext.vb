@@ -41,7 +41,7 @@ Public Class edittext
 	End Sub
 
 	Private Sub edittext_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-		' The start window is only hidden, so closing the editor ends the program.
-		End
+		' The start window is only hidden; closing it runs its cleanup and ends the program.
+		welcome.Close()
 	End Sub
 End Class

@@ -84,7 +84,7 @@ On Error GoTo L0
         ' kb_delete.txt is a one-shot marker: the catalogs are removed and the marker is deleted,
         ' so the next run does not repeat this.
         If File.Exists(returnpath & "\kb_delete.txt") Then
-            For Each FileUnten As String In My.Computer.FileSystem.GetFiles(returnpath & "\I386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "KB*.CAT")
+            For Each FileUnten As String In My.Computer.FileSystem.GetFiles(returnpath & "\I386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "KB*.CAT", "KB*.cat")
                 DelFileIfExist(FileUnten)
             Next
 

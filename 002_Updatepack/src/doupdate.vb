@@ -199,7 +199,7 @@ weiter:
                 Else
                     ' A top-level file matching win51*.SP<SP> must exist, so the source must
                     ' already contain this service pack.
-                    If My.Computer.FileSystem.GetFiles(FolderBrowse.SelectedPath, FileIO.SearchOption.SearchTopLevelOnly, "win51*.SP" & SP & "").Count = 0 Then
+                    If My.Computer.FileSystem.GetFiles(FolderBrowse.SelectedPath, FileIO.SearchOption.SearchTopLevelOnly, "win51*.SP" & SP & "", "WIN51*.SP" & SP & "").Count = 0 Then
                         MsgBox("Das Updatepack kann nur in ein Windows XP mit integriertem Service Pack " & SP & " integriert werden!", MsgBoxStyle.Critical, "Fehler")
                     Else
                         ComboBox1.Items.Remove(FolderBrowse.SelectedPath)

@@ -699,7 +699,7 @@ trueexit:
         Dim tmp, tmped As Integer
 
         'Liste mit Datum
-        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT")
+        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT", "*.cat")
             'Liste mit Datum sortieren
             ReDim tmpstringarray(0 To .Count - 1)
             .CopyTo(tmpstringarray, 0)
@@ -821,7 +821,7 @@ trueexit:
         errstep = "writeSvcpackINF"
         Dim tmpArray() As String
         Dim y As Integer
-        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT")
+        With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT", "*.cat")
             ReDim tmpArray(0 To .Count - 1)
             .CopyTo(tmpArray, 0)
         End With
