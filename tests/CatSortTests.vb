@@ -28,6 +28,13 @@ Public Class CatSortTests
     End Sub
 
     <Fact>
+    Public Sub NamesSortByTheValueOfTheirDigitRuns()
+        Dim names() As String = {"KB20070101120000", "KB9", "KB20060101120000", "KB10"}
+        Array.Sort(names, New sortExplorer())
+        Assert.Equal({"KB9", "KB10", "KB20060101120000", "KB20070101120000"}, names)
+    End Sub
+
+    <Fact>
     Public Sub NewNamesAndAlreadySortedCatalogs()
         MakeCatalogs("A.CAT", "2021-06-01", "B.CAT", "2021-01-01")
         Run(Sub()

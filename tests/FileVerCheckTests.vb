@@ -51,17 +51,21 @@ Public Class FileVerCheckTests
         Put("fvc\upd\packed.dll", "packed")
         Put("fvc\upd\plain.dll", "plain")
         Put("fvc\upd\unlisted.dll", "unlisted")
+        ' Names ending in "_" that hold no cabinet, in the update and in I386.
+        Put("fvc\upd\fake.dl_", "no cabinet")
+        Put("fvc\upd\fake2.dll", "fake2")
+        Put("fvc\I386\FAKE2.DL_", "no cabinet")
         Dim packed As String = Md5("fvc\upd\packed.dll")
-        Directory.CreateDirectory(Pack & "/fvc/I386")
         funktionen.returnpath = Pack & "/fvc"
         Run(Sub()
-                For Each f As String In {"packed.dll", "plain.dll", "unlisted.dll"}
+                For Each f As String In {"packed.dll", "plain.dll", "unlisted.dll", "fake.dl_", "fake2.dll"}
                     funktionen.FileVerCheck(Pack & "/fvc/upd/" & f, Pack & "/fvc/upd/entries_u.ini")
                 Next
             End Sub)
         Assert.Equal(packed, CabMd5("I386/packed.dl_"))
         Assert.Equal("plain", Read("fvc\I386\plain.dll").Trim())
-        Assert.Equal({"packed.dl_", "plain.dll"}, Directory.GetFiles(Pack & "/fvc/I386").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.True(File.Exists(Pack & "/fvc/upd/fake.dl_"))
+        Assert.Equal({"FAKE2.DL_", "packed.dl_", "plain.dll"}, Directory.GetFiles(Pack & "/fvc/I386").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
         Assert.True(File.Exists(Pack & "/fvc/upd/unlisted.dll"))
         Assert.False(File.Exists(Pack & "/fvc/upd/packed.dll") OrElse File.Exists(Pack & "/fvc/upd/plain.dll"))
     End Sub

@@ -36,6 +36,30 @@ Public Class IniTests
     End Sub
 
     <Fact>
+    Public Sub MovingASectionToTheEndOrAfterNothing()
+        Dim ini As New Updatepack.INIFile()
+        For Each name As String In {"a", "b", "c"}
+            ini.Add(name)
+        Next
+        ini.Add(ini("a"), "c")
+        Assert.Equal({"b", "c", "a"}, {ini.getNameOf(0), ini.getNameOf(1), ini.getNameOf(2)})
+        Dim nothingAfter As Updatepack.INISection = Nothing
+        ini.Add(ini("b"), nothingAfter)
+        Assert.Equal({"c", "a", "b"}, {ini.getNameOf(0), ini.getNameOf(1), ini.getNameOf(2)})
+        ini.Add(7, ini("c"))
+        Assert.Equal({"a", "b", "c"}, {ini.getNameOf(0), ini.getNameOf(1), ini.getNameOf(2)})
+    End Sub
+
+    <Fact>
+    Public Sub ExecuteStepForAMissingFileEditsNoOtherFile()
+        Put("ini\steps.ini", "[steps]", "ini\target3.ini,Main,add", "ini\missing.ini,Lost,add", "[add]", "z=9")
+        Put("ini\target3.ini", "[Main]", "k=1")
+        Updatepack.INIHelper.EditFiles(Pack & "/ini/steps.ini", Pack & "/", "steps", "x", Updatepack.INIHelper.tmode.executesection)
+        Assert.Equal("[Main]" & vbLf & "k=1" & vbLf & "z=9" & vbLf & vbLf, Read("ini\target3.ini"))
+        Assert.False(File.Exists(Pack & "/ini/missing.ini"))
+    End Sub
+
+    <Fact>
     Public Sub EditModesCombineReplaceDeleteAndExecute()
         For Each edit In editors
             Put("ini\from.ini", "[data]", "name=Roll", "[add]", "z=9", "a=1", "[remove]", "b=2", "[steps]", "ini\target2.ini,Extra,add", "ini\target2.ini,Main,data")

@@ -33,7 +33,16 @@ Public Class RollupCreatorTests
 
     <Fact>
     Public Sub StartWritesSettingsSectionsAndCheckedVerLines()
-        Run(Sub() CallPrivate(Start(), "work"))
+        Run(Sub()
+                Dim w As welcome = Start()
+                ' An earlier run's sections twelve folders deep, and a root-folder file that another
+                ' program is reading (named as the VER line names it).
+                Put("update\sections\" & String.Join("\", Enumerable.Repeat("old", 12)) & "\x.txt", "old")
+                Using reader As New FileStream(Pack & "/sp2qfe/filea.dll", FileMode.Open, FileAccess.Read, FileShare.Read)
+                    CallPrivate(w, "work")
+                End Using
+            End Sub)
+        Assert.False(Directory.Exists(Pack & "/update/sections/old"))
         Assert.Contains("name=MyRollup", Read("update\rollupcreator.ini"))
         Assert.Contains("version=2.5", Read("update\rollupcreator.ini"))
         Assert.Contains("fileb.dll", Read("update\sections\ProductFiles.txt"))
@@ -79,18 +88,22 @@ Public Class RollupCreatorTests
     End Sub
 
     <Fact>
-    Public Sub MissingInfVerFolderShowsErrorDialogAndGoesOn()
+    Public Sub MissingInfVerFolderShowsErrorDialogAndKeepsTheStartWindow()
         Seen.Clear()
+        File.Delete(Pack & "/update/rollup.ver")
         Run(Sub()
                 Dim w As welcome = Start()
                 w.infandverpath.Text = Pack & "\update\missing"
+                w.Show()
                 CallPrivate(w, "StartButton", Nothing, EventArgs.Empty)
-                w.Button2.Enabled = True
-                Global.RollupCreator.My.MyProject.Forms.edittext.Hide()
+                Assert.True(w.Visible)
+                Assert.True(w.Button2.Enabled)
+                Assert.False(Global.RollupCreator.My.MyProject.Forms.edittext.Visible)
+                w.Hide()
             End Sub)
         Assert.Contains(Seen, Function(s) s.StartsWith("error: "))
-        Assert.Contains(Seen, Function(s) s.Contains("Sofort erstellen?"))
-        Assert.True(File.Exists(Pack & "/update/rollup.ver"))
+        Assert.DoesNotContain(Seen, Function(s) s.Contains("Sofort erstellen?"))
+        Assert.False(File.Exists(Pack & "/update/rollup.ver"))
     End Sub
 
     <Fact>

@@ -190,6 +190,22 @@ Public Class UpdatepackTests
     End Sub
 
     <Fact>
+    Public Sub StartWithoutChosenSourceDoesNothing()
+        MakePack()
+        Seen.Clear()
+        Answer = DialogResult.No
+        Run(Sub()
+                Dim d As doupdate = Wizard()
+                d.ComboBox1.SelectedIndex = -1
+                d.Button5.Enabled = True
+                d.Button5.PerformClick()
+                Answer = DialogResult.Yes
+                d.Hide()
+            End Sub)
+        Assert.Empty(Seen)
+    End Sub
+
+    <Fact>
     Public Sub HotfixPageFirstRemovesWhatUncheckedHotfixesBring()
         MakePack()
         MakeSource()
@@ -216,6 +232,7 @@ Public Class UpdatepackTests
     Public Sub FolderOnCommandLineRunsAutomaticIntegrationAndEnds()
         MakePack()
         MakeSource()
+        Put("SP2QFE\setup.exe", "deploy new")
         Put("xpsrc\inifiles.txt", "[dosnet_files]", "d1,newfile.dll", "[txtsetup_files]", "newfile.dll = 1,,,,,,,2,0,0", "[sysoc]", "new=1", "[GUIRUNONCE]", "cmd /c echo auto")
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", Pack & "/Updatepack.exe " & Pack & "/xpsrc") With {.UseShellExecute = False})
         Assert.True(p.WaitForExit(180000))
@@ -224,7 +241,7 @@ Public Class UpdatepackTests
         Assert.Contains("new=1", CabText("xpsrc\I386\sysoc.in_"))
         Assert.Contains("cmd /c echo auto", Read("xpsrc\I386\serepack.bat"))
         Assert.Contains("serepack.bat", Read("xpsrc\I386\winnt.sif"))
-        Assert.Contains("deploy", CabText("xpsrc\SUPPORT\TOOLS\deploy.cab"))
+        Assert.Contains("deploy new", CabText("xpsrc\SUPPORT\TOOLS\deploy.cab"))
         Assert.True(File.Exists(Pack & "/xpsrc/I386/svcpack/000.CAT"))
         Assert.False(Directory.Exists(Pack & "/xpsrc/SERETMP") OrElse Directory.Exists(Pack & "/xpsrc/DEPLOYTMP"))
     End Sub
@@ -238,20 +255,21 @@ Public Class UpdatepackTests
         Clear("addons")
         Clear("xpsrc")
         Put("addons\a\entries_a.ini", "[general]", "title=Addon A", "version=1.2", "website=http://addon.example/a", "[dosnet_files]", "d1,addon.dll")
+        Put("addons\a\sub\entries_a2.ini", "[general]", "title=Addon A2", "[dosnet_files]", "d1,addon2.dll")
         Put("addons\b\entries_b.ini", "[general]", "title=Addon B", "version=2.0", "website=http://addon.example/b", "[txtsetup_files]", "b.dll = 1,,,,,,,2,0,0")
         Put("addons\c.txt", "no addon")
-        Process.Start("7z", "a -bd " & Pack & "/addons/a.7z " & Pack & "/addons/a/entries_a.ini").WaitForExit()
+        Process.Start("7z", "a -bd " & Pack & "/addons/a.7z " & Pack & "/addons/a/*").WaitForExit()
         Process.Start("7z", "a -bd " & Pack & "/addons/b.zip " & Pack & "/addons/b/entries_b.ini").WaitForExit()
         Seen.Clear()
         Run(Sub()
                 Dim d As doupdate = Wizard()
                 funktionen.returnpath = Pack & "/xpsrc"
                 Drop(d, Pack & "/addons/a.7z", Pack & "/addons/b.zip")
-                Assert.Equal(2, d.ListView3.Items.Count)
+                Assert.Equal(3, d.ListView3.Items.Count)
                 Assert.Equal({"Addon A", "1.2", "http://addon.example/a"}, {d.ListView3.Items(0).Text, d.ListView3.Items(0).SubItems(1).Text, d.ListView3.Items(0).SubItems(3).Text})
                 Assert.EndsWith(" MB", d.ListView3.Items(1).SubItems(2).Text)
                 Drop(d, Pack & "/addons/a.7z", Pack & "/addons/c.txt")
-                Assert.Equal(2, d.ListView3.Items.Count)
+                Assert.Equal(3, d.ListView3.Items.Count)
                 d.TabControl1.SelectTab(3)
                 d.ListView3.Items(0).Selected = True
                 d.remove.PerformClick()
@@ -268,7 +286,8 @@ Public Class UpdatepackTests
     Public Sub InstallRunsRollupCreatorOnCheckedUpdatesAndUpdateExe()
         MakePack()
         Clear("update\inf-ver-files")
-        Put("update\rollupcreator.ini", "[data]", "name=Rollup", "version=1")
+        Put("Updatepack.ini", "[Hotfix.Files]", "KB300001=kb.dll(1.0)", "KB300002=kb.dll(2.0)")
+        File.Delete(Pack & "/update/rollupcreator.ini")
         For Each kb As String In {"KB300001", "KB300002", "KB300003"}
             Put("SP2QFE\" & kb & ".dll", kb)
             Put("update\inf-ver-files\" & kb & ".inf", "[" & kb & ".Files]", kb & ".dll")
@@ -276,12 +295,26 @@ Public Class UpdatepackTests
         Next
         File.Delete(Pack & "/update/update.log")
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Updates\Windows XP\SP3\KB300003").Close()
+        Seen.Clear()
         Run(Sub()
                 Dim d As doupdate = Wizard()
                 d.TabControl1.SelectTab(2)
-                Assert.Equal({"KB300001", "KB300002"}, d.CheckedListBox3.Items.Cast(Of String).OrderBy(Function(x) x).ToArray())
-                d.CheckedListBox3.SetItemChecked(0, True)
-                d.CheckedListBox3.SetItemChecked(1, True)
+                Dim list As CheckedListBox = d.CheckedListBox3
+                Assert.Equal({"KB300001", "KB300002"}, list.Items.Cast(Of String).OrderBy(Function(x) x).ToArray())
+                ' Without RollupCreator's settings nothing is installed.
+                Answer = DialogResult.No
+                d.Button8.PerformClick()
+                Answer = DialogResult.Yes
+                Assert.Contains(Seen, Function(s) s.Contains("Benötigte Dateien"))
+                Put("update\rollupcreator.ini", "[data]", "name=Rollup", "version=1")
+                ' KB300001 needs KB300002's newer kb.dll; unchecking KB300002 asks first.
+                list.SetItemChecked(list.Items.IndexOf("KB300001"), True)
+                Assert.Equal(2, list.CheckedItems.Count)
+                Answer = DialogResult.Cancel
+                list.SetItemChecked(list.Items.IndexOf("KB300002"), False)
+                Answer = DialogResult.Yes
+                Assert.Contains(Seen, Function(s) s.Contains("Folgende Hotfixes werden auch abgewählt"))
+                Assert.Equal(2, list.CheckedItems.Count)
                 d.Button8.PerformClick()
                 d.Hide()
             End Sub)

@@ -220,7 +220,7 @@ Public Class INIFile
         Add(values.Name, values, aftersectionname)
     End Sub
     Public Sub Add(ByVal values As INISection, ByVal aftersection As INISection)
-        Add(values, aftersection.Name)
+        Add(values, If(aftersection Is Nothing, "", aftersection.Name))
     End Sub
     Public Sub Add(ByVal sectionname As String, ByVal index As Integer, ByVal values As INISection)
         Dim b As New Dictionary(Of String, INISection)
@@ -262,6 +262,8 @@ Public Class INIFile
         sectionname = LCase(sectionname)
         If mDictionary.ContainsKey(sectionname) Then
             mDictionary.Remove(sectionname)
+            ' A new dictionary has no freed slot, so a section added next goes to the end.
+            mDictionary = New Dictionary(Of String, INISection)(mDictionary)
         End If
     End Sub
     Public Sub Delete(ByVal index As Integer)

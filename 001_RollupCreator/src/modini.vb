@@ -10,10 +10,10 @@ Module modini
         Try
             ' A missing file or any later error yields an empty string.
             If Not IO.File.Exists(file) Then Exit Function
-            ' This FileStream constructor opens for reading and writing, so a read-only flag would
-            ' make it fail.
+            ' Opened for reading only, shared with other readers, so neither a read-only flag nor
+            ' another program reading the file makes it fail.
             Call RSchreibschutz(file)
-            Dim S As FileStream = New FileStream(file, FileMode.Open)
+            Dim S As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim MD5 As System.Security.Cryptography.MD5CryptoServiceProvider = _
                    New System.Security.Cryptography.MD5CryptoServiceProvider
             Dim hash As Byte() = MD5.ComputeHash(S)
@@ -52,7 +52,8 @@ Module modini
         For Each dirs In My.Computer.FileSystem.GetDirectories(Pathname)
             Try
                 DelTree(dirs)
-                My.Computer.FileSystem.DeleteDirectory(dirs, _
+                ' DelTree has removed the folder itself unless it failed.
+                If Directory.Exists(dirs) Then My.Computer.FileSystem.DeleteDirectory(dirs, _
                     FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
             Catch ex As Exception
                 success = False
@@ -178,9 +179,9 @@ Module modini
         DelDirIfExist(SrcPath)
     End Sub
     Public Function RSchreibschutz(ByVal filename As String) As Boolean 'Setzt den Readonlystatus von Dateien ab
-        ' Only files whose attributes equal exactly this value lose the flag; others are left
+        ' Any read-only file loses the flag, whatever its other attributes; others are left
         ' unchanged and return False.
-        If File.GetAttributes(filename) = "33" Then
+        If File.GetAttributes(filename) And FileAttributes.ReadOnly Then
             File.SetAttributes(filename, File.GetAttributes(filename) And Not FileAttributes.ReadOnly)
             Return True
         Else

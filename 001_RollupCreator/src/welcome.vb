@@ -2,26 +2,25 @@ Imports System.IO
 Imports System.text
 Public Class welcome
 	Private Sub SearchInfVer(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-		search1.ShowDialog()
-		infandverpath.Text = search1.SelectedPath
+		If search1.ShowDialog() = Windows.Forms.DialogResult.OK Then infandverpath.Text = search1.SelectedPath
 	End Sub
 	
 	Private Sub SearchTarget(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
-		search1.ShowDialog()
-		target.Text = search1.SelectedPath
+		If search1.ShowDialog() = Windows.Forms.DialogResult.OK Then target.Text = search1.SelectedPath
 	End Sub
 	
 	Private Sub SearchRoot(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
-		search1.ShowDialog()
-		rootfolder.Text = search1.SelectedPath
+		If search1.ShowDialog() = Windows.Forms.DialogResult.OK Then rootfolder.Text = search1.SelectedPath
 	End Sub
 	
 	Private Sub StartButton(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
 		Button2.Enabled = False
-		' Resume Next returns to the statement after the one that failed in this Sub, so an error
-		' inside work() still hides this form and shows the editor.
+		' An error inside work() keeps this form, so its fields can be mended and Start pressed
+		' again; after that, Resume Next goes on with the statement after the one that failed.
+		Dim worked As Boolean = False
 		On Error GoTo error_handler
 		work()
+		worked = True
 		Me.Hide()
 		edittext.Show()
 		' In quiet mode the build runs and the process ends without asking.
@@ -41,6 +40,7 @@ error_handler:
 
 		er.ShowDialog(Me)
 		er = Nothing
+		If Not worked Then Button2.Enabled = True : Exit Sub
 		Resume Next
 	End Sub
 	
@@ -128,7 +128,7 @@ error_handler:
 		
 		tmpString = ""
 		For Each ordner In verdateien
-			Dim reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(ordner, System.Text.Encoding.Default)
+			Using reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(ordner, System.Text.Encoding.Default)
 			Dim line As String
 			' The first line of each VER file is skipped.
 			reader.ReadLine()
@@ -136,22 +136,23 @@ error_handler:
 				line = LCase(reader.ReadLine())
 				' Lines are lowercased first, so the folder prefix matches in any case.
 				If line.StartsWith("sp" & SP & "qfe\") Then
-					Dim dateinameInf = line.Substring(0, line.IndexOf("="))
+					Dim dateinameInf = Split(line, "=")(0)
 
 
 					' Identical lines from several VER files are kept only once.
 					If Not tmpString.Contains(line) And File.Exists(rootfolder.Text & "\" & dateinameInf) Then
                         Dim st As String = LCase(GetMD5(rootfolder.Text & "\" & dateinameInf))
 						' The checksum must be the 32 characters right after "="; the computed
-						' hash is lowercased because the line already is.
-						If st = line.Substring(line.IndexOf("=") + 1, 32) Then
+						' hash is lowercased because the line already is. A line without "=" or
+						' with a shorter checksum does not match.
+						If st = Mid(line, line.IndexOf("=") + 2, 32) Then
 							tmpString &= line & ControlChars.CrLf
 						End If
 					End If
 				End If
 			End While
 			reader.Close()
-			reader = Nothing
+			End Using
 		Next
 		File.WriteAllText(AppStartDir & "\sections\update-ver.txt", tmpString)
 	End Sub

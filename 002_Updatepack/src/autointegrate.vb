@@ -167,17 +167,17 @@ On Error GoTo L0
                 ' The same folder is passed twice, in this order, with different modes.
                 CopyOrCompressWithProgress(returnpath & "\I386\NEW\ip\", returnpath & "\I386\", 4, Me)
                 CopyOrCompressWithProgress(returnpath & "\I386\NEW\ip\", returnpath & "\I386\", 2, Me)
-                DelDirIfExist(returnpath & "\I386\NEW\ip\")
-                DelDirIfExist(returnpath & "\I386\NEW\ic\")
             End If
+            DelDirIfExist(returnpath & "\I386\NEW\ip\")
+            DelDirIfExist(returnpath & "\I386\NEW\ic\")
         ElseIf File.Exists(returnpath & "\win51ic.SP" & SP & "") Then
             errstep = "nlite-07"
             If Directory.Exists(returnpath & "\I386\NEW\ic\") Then
                 CopyOrCompressWithProgress(returnpath & "\I386\NEW\ic\", returnpath & "\I386\", 4, Me)
                 CopyOrCompressWithProgress(returnpath & "\I386\NEW\ic\", returnpath & "\I386\", 2, Me)
-                DelDirIfExist(returnpath & "\I386\NEW\ip\")
-                DelDirIfExist(returnpath & "\I386\NEW\ic\")
             End If
+            DelDirIfExist(returnpath & "\I386\NEW\ip\")
+            DelDirIfExist(returnpath & "\I386\NEW\ic\")
         End If
 
         title.Text = "5/7: Komprimiere vorhandene Datei im cmpnents Ordner:"
@@ -499,7 +499,7 @@ On Error GoTo L0
         For CF = 0 To UBound(_files)
             ' Mid cuts the trailing "TMP": "DEPLOYTMP" gives DEPLOY.ddf and DEPLOY.cab.
             detail.Text = "" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".CAB neu Packen:"
-            Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".ddf", False)
+            Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".ddf", False, System.Text.Encoding.ASCII)
             DiskDir.WriteLine(".Set Cabinet=on")
             DiskDir.WriteLine(".Set CabinetNameTemplate=" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".cab")
             DiskDir.WriteLine(".Set Compress=on")

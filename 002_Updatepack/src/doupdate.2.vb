@@ -15,7 +15,8 @@ Partial Public Class doupdate
             c = False
             Exit Sub
         End If
-        Label8.Text = CheckedListBox2.CheckedItems.Count & " von " & CheckedListBox2.Items.Count
+        ' Counted once this change and those it brings have been applied.
+        BeginInvoke(New MethodInvoker(AddressOf showCheckedCounts))
         ' While notChecked is set, the click is undone by keeping the current state.
         ' CheckedListBox3_Click sets it when a click lands more than 15 pixels right of the list's
         ' edge.
@@ -162,6 +163,12 @@ err:
             .ShowDialog(Me)
         End With
         Resume Next
+    End Sub
+
+    ' The "n von m" counts under both lists.
+    Private Sub showCheckedCounts()
+        Label8.Text = CheckedListBox2.CheckedItems.Count & " von " & CheckedListBox2.Items.Count
+        Label11.Text = CheckedListBox3.CheckedItems.Count & " von " & CheckedListBox3.Items.Count
     End Sub
 
     Private Sub CheckedListBox3_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckedListBox3.Click

@@ -24,7 +24,8 @@ Partial Public Class doupdate
             Exit Sub
         End If
 
-        Label11.Text = CheckedListBox3.CheckedItems.Count & " von " & CheckedListBox3.Items.Count
+        ' Counted once this change and those it brings have been applied.
+        BeginInvoke(New MethodInvoker(AddressOf showCheckedCounts))
 
         ' While notChecked is set, every change is reverted by restoring the current value.
         If notChecked = True Then
@@ -234,6 +235,7 @@ fehler:
             For i As Integer = 0 To CheckedListBox3.Items.Count - 1
                 CheckedListBox3.SetItemChecked(i, state2)
             Next
+            dotest = True
             If ComboBox3.SelectedIndex = 2 Or ComboBox3.SelectedIndex = 4 Then
                 For i2 As Integer = 0 To list2Updates.Count - 1
                     If list2Updates.getValue(i2) >= "2" Then

@@ -17,7 +17,7 @@ Partial Public Class doupdate
     Private Sub Win_Install(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button8.Click
         On Error GoTo errorhandle
 
-        If Not System.IO.File.Exists(Application.StartupPath & "\update\rollupcreator.ini") And Not System.IO.File.Exists(Application.StartupPath & "\update\RollupCreator.exe") Then
+        If Not System.IO.File.Exists(Application.StartupPath & "\update\rollupcreator.ini") Or Not System.IO.File.Exists(Application.StartupPath & "\update\RollupCreator.exe") Then
             MsgBox("Benötigte Dateien sind nicht vorhanden", MsgBoxStyle.Exclamation, "Fehler")
             Exit Sub
         End If
@@ -138,6 +138,8 @@ errorhandle:
         stat.Text = "0 %"
         pbar1.Value = 0
         returnpath = ComboBox1.SelectedItem
+        ' Without a chosen source there is nothing to work on.
+        If returnpath = "" Then Exit Sub
         ' Removes a trailing backslash so paths built with "\SERETMP" get no doubled separator:
         ' "D:\" becomes "D:".
         If returnpath.Substring(returnpath.Length - 1, 1) = "\" Then

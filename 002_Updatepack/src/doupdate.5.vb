@@ -298,6 +298,10 @@ weiter1:
         Dim lvitem As ListViewItem
         For Each lvitem In ListView3.SelectedItems
             DelDirIfExist(returnpath & "\ADDONSTMP\" & lvitem.Tag)
+            ' Rows from the same archive share that folder, so they go with it.
+            For Each sibling As ListViewItem In ListView3.Items
+                If sibling.Tag = lvitem.Tag Then sibling.Selected = True
+            Next
             For Each removal As ListViewItem In ListView3.SelectedItems
                 ListView3.Items.Remove(removal)
             Next

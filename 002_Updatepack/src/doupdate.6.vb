@@ -62,9 +62,9 @@ Partial Public Class doupdate
                 If Directory.Exists(returnpath & "\I386\NEW\" & edition & "\") Then
                     CopyOrCompressWithProgress(returnpath & "\I386\NEW\" & edition & "\", returnpath & "\I386\", 4, Me)
                     CopyOrCompressWithProgress(returnpath & "\I386\NEW\" & edition & "\", returnpath & "\I386\", 2, Me)
-                    DelDirIfExist(returnpath & "\I386\NEW\ip\")
-                    DelDirIfExist(returnpath & "\I386\NEW\ic\")
                 End If
+                DelDirIfExist(returnpath & "\I386\NEW\ip\")
+                DelDirIfExist(returnpath & "\I386\NEW\ic\")
                 Exit For
             End If
         Next
@@ -174,7 +174,7 @@ Partial Public Class doupdate
             Dim cabName As String = Mid(cab(1), 1, cab(1).Length - 3)
             If Directory.Exists(returnpath & "\" & cab(1)) AndAlso My.Computer.FileSystem.GetFiles(returnpath & "\" & cab(1)).Count > 0 Then
                 detail.Text = cabName & ".CAB neu Packen:"
-                Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & cabName & ".ddf", False)
+                Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & cabName & ".ddf", False, System.Text.Encoding.ASCII)
                 DiskDir.WriteLine(".Set Cabinet=on")
                 DiskDir.WriteLine(".Set CabinetNameTemplate=" & cabName & ".cab")
                 DiskDir.WriteLine(".Set Compress=on")

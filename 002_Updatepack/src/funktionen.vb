@@ -284,7 +284,8 @@ ErrorHandler:
         For Each dirs In My.Computer.FileSystem.GetDirectories(Pathname)
             Try
                 DelTree(dirs)
-                My.Computer.FileSystem.DeleteDirectory(dirs, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
+                ' DelTree has removed the folder itself unless it failed.
+                If Directory.Exists(dirs) Then My.Computer.FileSystem.DeleteDirectory(dirs, FileIO.DeleteDirectoryOption.ThrowIfDirectoryNonEmpty)
 
             Catch ex As System.Exception
                 ok = False
@@ -472,7 +473,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Requires a string registry Version with major part 7 or more, both DLLs present, and a
-    ''' FileBuildPart of at least 7 in mshtml.dll.
+    ''' major file version of at least 7 in mshtml.dll.
     ''' </summary>
     Public Function isIE7() As Boolean
         'Checkt, ob die IE-Files vollst?ndig sind (IE7)
@@ -491,7 +492,7 @@ ErrorHandler:
         Dim tmppath As String = Environment.GetEnvironmentVariable("WINDIR") & "\SYSTEM32\"
         If File.Exists(tmppath & "ieframe.dll") = False Then Return False
         If File.Exists(tmppath & "mshtml.dll") = False Then Return False
-        If FileVersionInfo.GetVersionInfo(tmppath & "mshtml.dll").FileBuildPart < 7 Then Return False
+        If FileVersionInfo.GetVersionInfo(tmppath & "mshtml.dll").FileMajorPart < 7 Then Return False
         Return True
     End Function
 
@@ -541,8 +542,9 @@ trueexit:
                     tmpDir.Compressed = True
                     tmpDir.Name = .Item(0)
                 Else
-                    tmpDir.Compressed = False
+                    ' Name takes the "_" form first; clearing Compressed before would keep "?".
                     tmpDir.Name = tmpDir.Filename
+                    tmpDir.Compressed = False
                 End If
             End With
         Else
@@ -566,8 +568,8 @@ trueexit:
                             tmpUpdate.Compressed = True
                             tmpUpdate.Name = .Item(0)
                         Else
-                            tmpUpdate.Compressed = False
                             tmpUpdate.Name = tmpUpdate.Filename
+                            tmpUpdate.Compressed = False
                         End If
                     End With
                 Else
@@ -638,10 +640,10 @@ trueexit:
         GetMD5 = ""
         Try
             If IO.File.Exists(file) Then
-                ' FileMode.Open without an access argument asks for read-write, which a read-only
-                ' file refuses.
+                ' Opened for reading only, shared with other readers, so neither a read-only flag
+                ' nor another program reading the file makes it fail.
                 RSchreibschutz(file)
-                Dim oFS As FileStream = New FileStream(file, FileMode.Open)
+                Dim oFS As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
                 Dim Bytes As Byte() = MD5.ComputeHash(oFS)
                 oFS.Close()
@@ -657,11 +659,11 @@ trueexit:
     End Function
 
     ''' <summary>
-    ''' 33 is ReadOnly (1) plus Archive (32). Only that exact combination is cleared. Returns True
-    ''' if it changed anything.
+    ''' Clears the ReadOnly flag, whatever the other attributes are. Returns True if it changed
+    ''' anything.
     ''' </summary>
     Public Function RSchreibschutz(ByVal filename As String) As Boolean
-        If File.GetAttributes(filename) = "33" Then
+        If File.GetAttributes(filename) And FileAttributes.ReadOnly Then
             File.SetAttributes(filename, File.GetAttributes(filename) And Not FileAttributes.ReadOnly)
             Return True
         Else

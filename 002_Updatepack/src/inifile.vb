@@ -120,10 +120,12 @@ Public Module INIHelper
 					' which ends the loop through the Catch.
 					For j As Integer = 0 To filein(sectionfrom).Count - 1
 						splitline = filein(sectionfrom)(j).Split(",")
-						' If that file does not exist, fileout keeps what it last read and its
-						' previous Filename.
+						' A line whose file does not exist is skipped, so no other file gets its
+						' sections.
 						If File.Exists(FileTo & splitline.GetValue(0)) Then
 							fileout.readFromFile(FileTo & splitline.GetValue(0),nothing,comments)
+						Else
+							Continue For
 						End If
 						If fileout.Contains(splitline.GetValue(1)) Then
 							fileout(splitline.GetValue(1)).add(filein(splitline.GetValue(2)))
@@ -363,7 +365,7 @@ Public Class INIFile
 	Public Overloads Sub Add ( ByVal values As INISection, ByVal aftersection As INISection)
 		'add a section after a specified section
 		'to prevent the last sections from beeing moved after, please use nothing
-		Add(values, aftersection.Name)
+		Add(values, If(aftersection Is Nothing, "", aftersection.Name))
 	End Sub
 	''' <summary>
 	''' The dictionary is rebuilt because it has no positional insert. Example: with sections A, B
@@ -407,6 +409,8 @@ Public Class INIFile
 		sectionname = LCase(sectionname)
 		If mDictionary.ContainsKey(sectionname) Then
 			mDictionary.Remove(sectionname)
+			' A new dictionary has no freed slot, so a section added next goes to the end.
+			mDictionary = New Generic.Dictionary(Of String, INISection)(mDictionary)
 		End If
 	End Sub
 	

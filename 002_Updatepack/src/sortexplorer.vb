@@ -35,10 +35,10 @@ Public Class sortExplorer
 					End While
 					
 					' check if the numbers differ. if so return the difference
-					If Int32.Parse(tx.Remove(ix)) <> Int32.Parse(ty.Remove(iy)) Then
+					If Decimal.Parse(tx.Substring(0, ix)) <> Decimal.Parse(ty.Substring(0, iy)) Then
 						' Equal values written with different digit counts, such as "07" and
 						' "7", fall through and the rest of the names decides.
-						Return If(Int32.Parse(tx.Remove(ix)) > Int32.Parse(ty.Remove(iy)), 1, -1) ' > comparison
+						Return If(Decimal.Parse(tx.Substring(0, ix)) > Decimal.Parse(ty.Substring(0, iy)), 1, -1) ' > comparison
 					End If
 					
 					' otherwise shorten
