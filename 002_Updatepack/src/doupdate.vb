@@ -80,8 +80,8 @@ Partial Public Class doupdate
         Me.Hide()
 
         Me.Icon = willkommen.Icon
-        ' 0x409 is the Win32 PBM_SETBARCOLOR message, which makes the bar white here.
-        SendMessage(pbar1.Handle, &H409, 0, RGB(255, 255, 255))
+        ' The bar is drawn white here.
+        SendMessage(pbar1.Handle, PBM_SETBARCOLOR, 0, RGB(255, 255, 255))
         PictureBox1.Height = 55
         wait.Show()
         Application.DoEvents()

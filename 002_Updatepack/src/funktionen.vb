@@ -324,7 +324,7 @@ ErrorHandler:
                 End Try
             Next
 
-            Err.Raise(&H8004000D)
+            Err.Raise(vbObjectError + 13)
         End If
     End Sub
 

@@ -17,7 +17,7 @@ Public Class wait
 
 
         Application.DoEvents()
-        SendMessage(ProgressBar1.Handle, &H409, 0, RGB(83, 166, 166)) 'Balkenfarbe
+        SendMessage(ProgressBar1.Handle, PBM_SETBARCOLOR, 0, RGB(83, 166, 166)) 'Balkenfarbe
         SendMessage(ProgressBar1.Handle, PBM_SETBKCOLOR, 0, RGB(255, 255, 255)) 'Hintergrund
     End Sub
 
