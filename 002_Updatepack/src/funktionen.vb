@@ -8,7 +8,6 @@ Module funktionen
 
     Public Const PBM_SETBKCOLOR As Integer = &H2001
     Public Const PBM_SETBARCOLOR As Integer = &H409
-    Public tmp As Long
 
     Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
@@ -85,8 +84,7 @@ Module funktionen
 
 
     Public Function GetSPLevel() As String
-        Dim spLevel As String = System.Environment.OSVersion.ServicePack
-        Return spLevel
+        Return System.Environment.OSVersion.ServicePack
     End Function
 
     ''' <summary>
@@ -114,46 +112,45 @@ Module funktionen
     Public Sub CopyOrCompressWithProgress(ByVal strPathFrom As String, ByVal strPathTo As String, ByVal mode As Integer, ByRef Caller As Object)
         On Error GoTo ErrorHandler
 
-        Dim temp As Long, tmp As Long
-        Dim tmpstringarray() As String
-        Dim tmped As String
-        Dim justfilelist As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
-        justfilelist = My.Computer.FileSystem.GetFiles(strPathFrom, FileIO.SearchOption.SearchAllSubDirectories)
+        Dim i, percent As Long
+        Dim files() As String
+        Dim fileList As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
+        fileList = My.Computer.FileSystem.GetFiles(strPathFrom, FileIO.SearchOption.SearchAllSubDirectories)
         ' An empty source folder gives an empty array, a progress maximum of 0 and no iterations.
-        ReDim tmpstringarray(0 To justfilelist.Count - 1)
-        justfilelist.CopyTo(tmpstringarray, 0)
-        For temp = 0 To UBound(tmpstringarray)
-            tmpstringarray(temp) = Mid(tmpstringarray(temp), strPathFrom.Length + 1)            'Alles vor der Pfadangabe abschneiden
+        ReDim files(0 To fileList.Count - 1)
+        fileList.CopyTo(files, 0)
+        For i = 0 To UBound(files)
+            files(i) = Mid(files(i), strPathFrom.Length + 1)            'Alles vor der Pfadangabe abschneiden
         Next
-        Caller.pbar1.Maximum = UBound(tmpstringarray) + 1
+        Caller.pbar1.Maximum = UBound(files) + 1
 
         'Kopieren
         Caller.pbar1.Value = 0
         errstep = "copycompress-01"
-        For temp = 0 To UBound(tmpstringarray)
+        For i = 0 To UBound(files)
             If mode = 1 Then
                 '### Kopieren ###
                 errstep = "copycompress-02"
-                Caller.detail.Text = tmpstringarray(temp)
-                CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & tmpstringarray(temp))
+                Caller.detail.Text = files(i)
+                CopyFileIfExist(strPathFrom & files(i), strPathTo & files(i))
             ElseIf mode = 2 Then
                 '### Compression ###
                 errstep = "copycompress-03"
                 ' A four-character extension such as .dll is compressed to foo.dl_. A shorter
                 ' extension, or none, gets "_" appended. Longer extensions are skipped.
-                If Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length = 4 Then
-                    If File.Exists(strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_") Then
-                        Caller.detail.Text = tmpstringarray(temp)
-                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_""", False, , True)
+                If Path.GetExtension(strPathFrom & files(i)).Length = 4 Then
+                    If File.Exists(strPathTo & Mid(files(i), 1, files(i).Length - 1) & "_") Then
+                        Caller.detail.Text = files(i)
+                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & files(i) & """  """ & strPathTo & Mid(files(i), 1, files(i).Length - 1) & "_""", False, , True)
                     Else
-                        CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\NEW\" & tmpstringarray(temp))
+                        CopyFileIfExist(strPathFrom & files(i), strPathTo & "\NEW\" & files(i))
                     End If
-                ElseIf Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length <= 3 Then
-                    If File.Exists(strPathTo & tmpstringarray(temp) & "_") Then
-                        Caller.detail.Text = tmpstringarray(temp)
-                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & tmpstringarray(temp) & "_""", False, , True)
+                ElseIf Path.GetExtension(strPathFrom & files(i)).Length <= 3 Then
+                    If File.Exists(strPathTo & files(i) & "_") Then
+                        Caller.detail.Text = files(i)
+                        ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & files(i) & """  """ & strPathTo & files(i) & "_""", False, , True)
                     Else
-                        CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\NEW\" & tmpstringarray(temp))
+                        CopyFileIfExist(strPathFrom & files(i), strPathTo & "\NEW\" & files(i))
                     End If
                 End If
 
@@ -161,59 +158,59 @@ Module funktionen
                 errstep = "copycompress-04"
                 '###Integrieren###
                 Caller.detail.Text = "SP" & SP & ".CAB"
-                If File.Exists(strPathTo & "\SP" & SP & "TMP\" & tmpstringarray(temp)) Then
+                If File.Exists(strPathTo & "\SP" & SP & "TMP\" & files(i)) Then
                     ' The SP cabinet takes precedence: removing the DRIVERTMP copy first means the
                     ' DRIVERTMP branch below no longer matches this file.
-                    DelFileIfExist(strPathTo & "\DRIVERTMP\" & tmpstringarray(temp))
-                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\SP" & SP & "TMP\" & tmpstringarray(temp))
-                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                    DelFileIfExist(strPathTo & "\DRIVERTMP\" & files(i))
+                    CopyFileIfExist(strPathFrom & files(i), strPathTo & "\SP" & SP & "TMP\" & files(i))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & files(i))
                 End If
                 Caller.detail.Text = "DRIVER.CAB"
-                If File.Exists(strPathTo & "\DRIVERTMP\" & tmpstringarray(temp)) Then
-                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\DRIVERTMP\" & tmpstringarray(temp))
-                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                If File.Exists(strPathTo & "\DRIVERTMP\" & files(i)) Then
+                    CopyFileIfExist(strPathFrom & files(i), strPathTo & "\DRIVERTMP\" & files(i))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & files(i))
                 End If
                 Caller.detail.Text = "DEPLOY.CAB"
-                If File.Exists(strPathTo & "\DEPLOYTMP\" & tmpstringarray(temp)) Then
-                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\DEPLOYTMP\" & tmpstringarray(temp))
-                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                If File.Exists(strPathTo & "\DEPLOYTMP\" & files(i)) Then
+                    CopyFileIfExist(strPathFrom & files(i), strPathTo & "\DEPLOYTMP\" & files(i))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & files(i))
                 End If
                 Caller.detail.Text = "MMSSETUP.CAB"
-                If File.Exists(strPathTo & "\MMSSETUPTMP\" & tmpstringarray(temp)) Then
-                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & "\MMSSETUPTMP\" & tmpstringarray(temp))
-                    DelFileIfExist(strPathTo & "\I386\NEW\" & tmpstringarray(temp))
+                If File.Exists(strPathTo & "\MMSSETUPTMP\" & files(i)) Then
+                    CopyFileIfExist(strPathFrom & files(i), strPathTo & "\MMSSETUPTMP\" & files(i))
+                    DelFileIfExist(strPathTo & "\I386\NEW\" & files(i))
                 End If
             ElseIf mode = 4 Then
                 errstep = "copycompress-05"
                 '### Update ###
-                If File.Exists(strPathTo & tmpstringarray(temp)) Then
-                    Caller.detail.Text = tmpstringarray(temp)
-                    CopyFileIfExist(strPathFrom & tmpstringarray(temp), strPathTo & tmpstringarray(temp))
-                    DelFileIfExist(strPathFrom & tmpstringarray(temp))
+                If File.Exists(strPathTo & files(i)) Then
+                    Caller.detail.Text = files(i)
+                    CopyFileIfExist(strPathFrom & files(i), strPathTo & files(i))
+                    DelFileIfExist(strPathFrom & files(i))
                 End If
             ElseIf mode = 5 Then
                 errstep = "copycompress-06"
                 '###Compression von Update###
-                Caller.detail.Text = tmpstringarray(temp)
-                If Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length = 4 Then
-                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & Mid(tmpstringarray(temp), 1, tmpstringarray(temp).Length - 1) & "_""", False, , True)
-                ElseIf Path.GetExtension(strPathFrom & tmpstringarray(temp)).Length <= 3 Then
-                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & tmpstringarray(temp) & """  """ & strPathTo & tmpstringarray(temp) & "_""", False, , True)
+                Caller.detail.Text = files(i)
+                If Path.GetExtension(strPathFrom & files(i)).Length = 4 Then
+                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & files(i) & """  """ & strPathTo & Mid(files(i), 1, files(i).Length - 1) & "_""", False, , True)
+                ElseIf Path.GetExtension(strPathFrom & files(i)).Length <= 3 Then
+                    ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & strPathFrom & files(i) & """  """ & strPathTo & files(i) & "_""", False, , True)
                 End If
             End If
             errstep = "copycompress-07"
-            Caller.pbar1.Value = temp + 1
+            Caller.pbar1.Value = i + 1
             ' For example, 3 of 8 files gives 37.5, stored as 38 in the Long.
-            tmp = (Caller.pbar1.Value / Caller.pbar1.Maximum) * 100
-            Caller.stat.Text = tmp & " %"
+            percent = (Caller.pbar1.Value / Caller.pbar1.Maximum) * 100
+            Caller.stat.Text = percent & " %"
             My.Application.DoEvents()
         Next
 
         Exit Sub
 ErrorHandler:
-        Dim error2 As New errorhandling(Err.GetException)
-        error2.ShowDialog(Caller)
-        error2.Close()
+        Dim ErrForm As New errorhandling(Err.GetException)
+        ErrForm.ShowDialog(Caller)
+        ErrForm.Close()
         ' After showing the error, processing continues with the next statement, so one failing
         ' file does not stop the loop.
         Resume Next
@@ -234,10 +231,8 @@ ErrorHandler:
             Dim r As Integer
 
             Dim req As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(path_download)
-            Dim response As System.Net.HttpWebResponse = req.GetResponse()
             Dim incomingStream As System.IO.Stream = req.GetResponse().GetResponseStream()
 
-            Dim i As Double = 0
             Do
                 ' Reads at most 999 bytes per pass and stops when Read returns 0.
                 r = incomingStream.Read(b, 0, size)
@@ -279,7 +274,7 @@ ErrorHandler:
         Dim ok As Boolean = True
 
         Dim dirs, files As String
-        Dim fehler As New Collection
+        Dim failedfiles As New Collection
 
         For Each dirs In My.Computer.FileSystem.GetDirectories(Pathname)
             Try
@@ -300,7 +295,7 @@ ErrorHandler:
 
                 Catch ex As System.Exception
                     ok = False
-                    fehler.Add(files)
+                    failedfiles.Add(files)
                 End Try
             Next
         End If
@@ -314,7 +309,7 @@ ErrorHandler:
         End If
 
         If ok = False Then
-            For Each files In fehler
+            For Each files In failedfiles
                 Try
                     Dim attrs As IO.FileAttributes
                     attrs = IO.File.GetAttributes(files)
@@ -354,20 +349,20 @@ ErrorHandler:
     ''' </summary>
     Public Sub CopyFileIfExist(ByVal SrcPath As String, ByVal DstPath As String)
         If File.Exists(SrcPath) Then
-            Dim tmpBoolean As Boolean
+            Dim IsDirectory As Boolean
             If Directory.Exists(DstPath) Then
-                tmpBoolean = True
+                IsDirectory = True
             Else
                 If DstPath.EndsWith("\") Then
                     Directory.CreateDirectory(DstPath)
-                    tmpBoolean = True
+                    IsDirectory = True
                 Else
                     If Directory.Exists(DstPath.Remove(DstPath.LastIndexOfAny("\/".ToCharArray()))) = False Then Directory.CreateDirectory(DstPath.Remove(DstPath.LastIndexOfAny("\/".ToCharArray())))
-                    tmpBoolean = False
+                    IsDirectory = False
                 End If
             End If
             My.Application.DoEvents()
-            If tmpBoolean Then
+            If IsDirectory Then
                 If DstPath.EndsWith("\") = False Then DstPath &= "\"
                 DstPath &= Path.GetFileName(SrcPath)
             End If
@@ -383,17 +378,17 @@ ErrorHandler:
         ' separator.
         If SrcPath.EndsWith("\") = False Then SrcPath &= "\"
         If DstPath.EndsWith("\") = False Then DstPath &= "\"
-        Dim tmpDir, tmpFile As String
+        Dim subDir, srcFile As String
 
         If Directory.Exists(SrcPath) Then
 
             ' Folders are created first so that empty ones are copied too.
-            For Each tmpDir In My.Computer.FileSystem.GetDirectories(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
-                If Directory.Exists(DstPath & tmpDir.Substring(SrcPath.Length)) = False Then Directory.CreateDirectory(DstPath & tmpDir.Substring(SrcPath.Length))
+            For Each subDir In My.Computer.FileSystem.GetDirectories(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
+                If Directory.Exists(DstPath & subDir.Substring(SrcPath.Length)) = False Then Directory.CreateDirectory(DstPath & subDir.Substring(SrcPath.Length))
             Next
 
-            For Each tmpFile In My.Computer.FileSystem.GetFiles(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
-                CopyFileIfExist(tmpFile, DstPath & tmpFile.Substring(SrcPath.Length))
+            For Each srcFile In My.Computer.FileSystem.GetFiles(SrcPath, FileIO.SearchOption.SearchAllSubDirectories)
+                CopyFileIfExist(srcFile, DstPath & srcFile.Substring(SrcPath.Length))
             Next
         End If
     End Sub
@@ -420,9 +415,9 @@ ErrorHandler:
                 Exit Function
             End If
             If Version.Contains(",") Then Version = Version.Replace(",", ".")   'vbHack (einige Versionen benutzen , statt . als Trennzeichen)
-            Dim tmp As String
-            For Each tmp In Version.Split(".")
-                formatVersion = formatVersion & Format(CInt(tmp), "0000") & "."
+            Dim part As String
+            For Each part In Version.Split(".")
+                formatVersion = formatVersion & Format(CInt(part), "0000") & "."
             Next
             formatVersion = formatVersion.Remove(formatVersion.Length - 1)
         Catch ex As Exception
@@ -436,9 +431,9 @@ ErrorHandler:
     Public Function unformatVersion(ByVal Version As String) As String
         'Macht . und 000 weg
         unformatVersion = ""
-        Dim tmp As String
-        For Each tmp In Version.Split(".")
-            unformatVersion = unformatVersion & CInt(tmp) & "."
+        Dim part As String
+        For Each part In Version.Split(".")
+            unformatVersion = unformatVersion & CInt(part) & "."
         Next
         unformatVersion = unformatVersion.Remove(unformatVersion.Length - 1)
     End Function
@@ -489,10 +484,10 @@ ErrorHandler:
         If version_info.Length = 0 Then Return False
         If Val(version_info.split(".")(0)) < 7 Then Return False
 
-        Dim tmppath As String = Environment.GetEnvironmentVariable("WINDIR") & "\SYSTEM32\"
-        If File.Exists(tmppath & "ieframe.dll") = False Then Return False
-        If File.Exists(tmppath & "mshtml.dll") = False Then Return False
-        If FileVersionInfo.GetVersionInfo(tmppath & "mshtml.dll").FileMajorPart < 7 Then Return False
+        Dim system32 As String = Environment.GetEnvironmentVariable("WINDIR") & "\SYSTEM32\"
+        If File.Exists(system32 & "ieframe.dll") = False Then Return False
+        If File.Exists(system32 & "mshtml.dll") = False Then Return False
+        If FileVersionInfo.GetVersionInfo(system32 & "mshtml.dll").FileMajorPart < 7 Then Return False
         Return True
     End Function
 
@@ -530,107 +525,107 @@ trueexit:
     ''' setup sections of EntriesIni decide the state: "_x" on the matching line means uncompressed.
     ''' </summary>
     Public Sub FileVerCheck(ByVal Filename As String, Optional ByVal EntriesIni As String = "")
-        Dim tmpDir, tmpUpdate As compFileInfo
+        Dim updateFile, i386File As compFileInfo
         If Filename.EndsWith("_") Then
             DelDirIfExist(returnpath & "\FILEVERCHECK\")
             Directory.CreateDirectory(returnpath & "\FILEVERCHECK\")
-            tmpDir.Compressed = True
-            tmpDir.Filename = Filename
-            ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpDir.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
-            With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpDir.Name), LCase(Path.GetFileName(tmpDir.Name)), UCase(Path.GetFileName(tmpDir.Name)))
+            updateFile.Compressed = True
+            updateFile.Filename = Filename
+            ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & updateFile.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
+            With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(updateFile.Name), LCase(Path.GetFileName(updateFile.Name)), UCase(Path.GetFileName(updateFile.Name)))
                 If .Count > 0 Then
-                    tmpDir.Compressed = True
-                    tmpDir.Name = .Item(0)
+                    updateFile.Compressed = True
+                    updateFile.Name = .Item(0)
                 Else
                     ' Name takes the "_" form first; clearing Compressed before would keep "?".
-                    tmpDir.Name = tmpDir.Filename
-                    tmpDir.Compressed = False
+                    updateFile.Name = updateFile.Filename
+                    updateFile.Compressed = False
                 End If
             End With
         Else
-            tmpDir.Compressed = False
-            tmpDir.Filename = Filename
+            updateFile.Compressed = False
+            updateFile.Filename = Filename
         End If
-        tmpDir.Version = FileVersionInfo.GetVersionInfo(tmpDir.Name)
-        tmpDir.Name = Path.GetFileName(tmpDir.Name)
+        updateFile.Version = FileVersionInfo.GetVersionInfo(updateFile.Name)
+        updateFile.Name = Path.GetFileName(updateFile.Name)
         ' This matches either the plain name or its compressed form, for example foo.dll or
         ' foo.dl_, also in capitals as an XP source names them (Mono matches wildcards by case).
-        With My.Computer.FileSystem.GetFiles(returnpath & "\I386\", FileIO.SearchOption.SearchTopLevelOnly, tmpDir.Name, Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_", UCase(tmpDir.Name), UCase(Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_"))
+        With My.Computer.FileSystem.GetFiles(returnpath & "\I386\", FileIO.SearchOption.SearchTopLevelOnly, updateFile.Name, Mid(updateFile.Name, 1, updateFile.Name.Length - 1) & "_", UCase(updateFile.Name), UCase(Mid(updateFile.Name, 1, updateFile.Name.Length - 1) & "_"))
             If .Count > 0 Then
                 If .Item(0).EndsWith("_") Then
                     DelDirIfExist(returnpath & "\FILEVERCHECK\")
                     Directory.CreateDirectory(returnpath & "\FILEVERCHECK\")
-                    tmpUpdate.Compressed = True
-                    tmpUpdate.Filename = .Item(0)
-                    ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpUpdate.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
-                    With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(tmpUpdate.Name), LCase(Path.GetFileName(tmpUpdate.Name)), UCase(Path.GetFileName(tmpUpdate.Name)))
+                    i386File.Compressed = True
+                    i386File.Filename = .Item(0)
+                    ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & i386File.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\FILEVERCHECK\" & Chr(34), False, , True)
+                    With My.Computer.FileSystem.GetFiles(returnpath & "\FILEVERCHECK\", FileIO.SearchOption.SearchTopLevelOnly, Path.GetFileName(i386File.Name), LCase(Path.GetFileName(i386File.Name)), UCase(Path.GetFileName(i386File.Name)))
                         If .Count > 0 Then
-                            tmpUpdate.Compressed = True
-                            tmpUpdate.Name = .Item(0)
+                            i386File.Compressed = True
+                            i386File.Name = .Item(0)
                         Else
-                            tmpUpdate.Name = tmpUpdate.Filename
-                            tmpUpdate.Compressed = False
+                            i386File.Name = i386File.Filename
+                            i386File.Compressed = False
                         End If
                     End With
                 Else
-                    tmpUpdate.Compressed = False
-                    tmpUpdate.Filename = .Item(0)
+                    i386File.Compressed = False
+                    i386File.Filename = .Item(0)
                 End If
-                tmpUpdate.Version = FileVersionInfo.GetVersionInfo(tmpUpdate.Name)
-                tmpUpdate.Name = Path.GetFileName(tmpUpdate.Name)
+                i386File.Version = FileVersionInfo.GetVersionInfo(i386File.Name)
+                i386File.Name = Path.GetFileName(i386File.Name)
             ElseIf EntriesIni.Length > 0 Then
                 If File.Exists(EntriesIni) = True Then
                     If isEntriesIni(EntriesIni) Then
                         With New INIFile(EntriesIni, Nothing, Nothing)
-                            Dim tmpsection As INISection
+                            Dim section As INISection
                             Dim i As Integer
                             For Each sectionname As String In {"txtsetup_files", "txtsetup_files_pro", "txtsetup_files_home", "dosnet_files", "dosnet_files_pro", "dosnet_files_home"}
-                                tmpsection = .Section(sectionname)
-                                For i = 0 To tmpsection.Count - 1
-                                    If System.Text.RegularExpressions.Regex.IsMatch(tmpsection.Item(i), "D.{1,2}," & tmpDir.Name.Replace(".", "\.") & "|" & tmpDir.Name.Replace(".", "\.") & " ?=", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
-                                        If tmpsection.Item(i).Contains("_x") Then
-                                            tmpUpdate.Compressed = False
-                                            tmpUpdate.Filename = tmpDir.Name
+                                section = .Section(sectionname)
+                                For i = 0 To section.Count - 1
+                                    If System.Text.RegularExpressions.Regex.IsMatch(section.Item(i), "D.{1,2}," & updateFile.Name.Replace(".", "\.") & "|" & updateFile.Name.Replace(".", "\.") & " ?=", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+                                        If section.Item(i).Contains("_x") Then
+                                            i386File.Compressed = False
+                                            i386File.Filename = updateFile.Name
                                         Else
-                                            tmpUpdate.Compressed = True
-                                            tmpUpdate.Filename = Mid(tmpDir.Name, 1, tmpDir.Name.Length - 1) & "_"
+                                            i386File.Compressed = True
+                                            i386File.Filename = Mid(updateFile.Name, 1, updateFile.Name.Length - 1) & "_"
                                         End If
                                         ' Taking the update's own version makes the comparison
                                         ' below equal, so the file is always added.
-                                        tmpUpdate.Version = tmpDir.Version
+                                        i386File.Version = updateFile.Version
                                         Exit For
                                     End If
                                 Next
-                                tmpsection = Nothing
-                                If tmpUpdate.Name IsNot Nothing Then Exit For
+                                section = Nothing
+                                If i386File.Name IsNot Nothing Then Exit For
                             Next
                         End With
                     End If
                 End If
             End If
         End With
-        If tmpUpdate.Name IsNot Nothing Then
+        If i386File.Name IsNot Nothing Then
             ' Both sides are padded so that a plain string comparison orders them like numbers.
             ' Equal versions still replace the existing file.
-            If formatVersion(tmpDir.Version.ProductVersion) < formatVersion(tmpUpdate.Version.ProductVersion) Then
+            If formatVersion(updateFile.Version.ProductVersion) < formatVersion(i386File.Version.ProductVersion) Then
                 DelFileIfExist(Filename)
                 DelDirIfExist(returnpath & "\FILEVERCHECK\")
                 Exit Sub
             End If
 
-            tmpUpdate.Filename = Path.Combine(returnpath & "\i386\", tmpUpdate.Filename)
-            tmpDir.Filename = Path.Combine(Path.GetDirectoryName(Filename), tmpDir.Filename)
+            i386File.Filename = Path.Combine(returnpath & "\i386\", i386File.Filename)
+            updateFile.Filename = Path.Combine(Path.GetDirectoryName(Filename), updateFile.Filename)
 
-            DelFileIfExist(tmpUpdate.Filename)
+            DelFileIfExist(i386File.Filename)
 
-            If tmpUpdate.Compressed = tmpDir.Compressed Then
-                My.Computer.FileSystem.CopyFile(tmpDir.Filename, tmpUpdate.Filename)
+            If i386File.Compressed = updateFile.Compressed Then
+                My.Computer.FileSystem.CopyFile(updateFile.Filename, i386File.Filename)
                 DelFileIfExist(Filename)
-            ElseIf tmpUpdate.Compressed Then
-                ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & tmpDir.Filename & """  """ & tmpUpdate.Filename & """", False, , True)
+            ElseIf i386File.Compressed Then
+                ShellX("MAKECAB /D CompressionType=LZX /D CompressionMemory=21 """ & updateFile.Filename & """  """ & i386File.Filename & """", False, , True)
                 DelFileIfExist(Filename)
             Else
-                ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & tmpDir.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\i386\" & Chr(34), False, , True)
+                ShellX(Chr(34) & Application.StartupPath & "\Other\7z.exe" & Chr(34) & " " & "x" & " " & Chr(34) & updateFile.Filename & Chr(34) & " -o" & Chr(34) & returnpath & "\i386\" & Chr(34), False, , True)
                 DelFileIfExist(Filename)
             End If
         End If
@@ -679,13 +674,13 @@ trueexit:
     ''' </summary>
     Public Sub catSort(ByVal strDates As String)
         'L?schen-Liste
-        For Each tmpFile As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "??.CAT")
-            If Path.GetFileNameWithoutExtension(tmpFile) Like "[0-9A-Z][0-9A-Z]" Then
+        For Each catalog As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "??.CAT")
+            If Path.GetFileNameWithoutExtension(catalog) Like "[0-9A-Z][0-9A-Z]" Then
                 Exit Sub
             End If
         Next
-        For Each tmpFile As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "???.CAT")
-            If Path.GetFileNameWithoutExtension(tmpFile) Like "###" Then
+        For Each catalog As String In My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "???.CAT")
+            If Path.GetFileNameWithoutExtension(catalog) Like "###" Then
                 Exit Sub
             End If
         Next
@@ -697,85 +692,85 @@ trueexit:
             deletedpacks = "KB900462.cat" & vbNewLine
         End If
 
-        Dim tmpstringarray() As String
-        Dim tmp, tmped As Integer
+        Dim catalogs() As String
+        Dim i As Integer
 
         'Liste mit Datum
         With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT", "*.cat")
             'Liste mit Datum sortieren
-            ReDim tmpstringarray(0 To .Count - 1)
-            .CopyTo(tmpstringarray, 0)
+            ReDim catalogs(0 To .Count - 1)
+            .CopyTo(catalogs, 0)
         End With
         errstep = "catSort-01"
-        Dim tmpdate() As Date
-        ReDim tmpdate(tmpstringarray.GetUpperBound(0))
-        For tmped = 0 To tmpstringarray.GetUpperBound(0)
-            tmpdate(tmped) = My.Computer.FileSystem.GetFileInfo(tmpstringarray(tmped)).LastWriteTime
+        Dim catalogDates() As Date
+        ReDim catalogDates(catalogs.GetUpperBound(0))
+        For i = 0 To catalogs.GetUpperBound(0)
+            catalogDates(i) = My.Computer.FileSystem.GetFileInfo(catalogs(i)).LastWriteTime
         Next
 
         errstep = "catSort-02"
-        For tmped = 0 To tmpstringarray.GetUpperBound(0)
-            tmpstringarray(tmped) = LCase(Path.GetFileNameWithoutExtension(tmpstringarray(tmped)))
+        For i = 0 To catalogs.GetUpperBound(0)
+            catalogs(i) = LCase(Path.GetFileNameWithoutExtension(catalogs(i)))
         Next
 
         errstep = "catSort-03"
         ' Sorting by date carries the names along with their dates. Both arrays are then reversed,
-        ' so index x is the same catalog in each, newest first.
-        Array.Sort(Of Date, String)(tmpdate, tmpstringarray)
-        Array.Reverse(tmpstringarray)
-        Array.Sort(Of Date)(tmpdate)
-        Array.Reverse(tmpdate)
+        ' so an index is the same catalog in each, newest first.
+        Array.Sort(Of Date, String)(catalogDates, catalogs)
+        Array.Reverse(catalogs)
+        Array.Sort(Of Date)(catalogDates)
+        Array.Reverse(catalogDates)
         errstep = "catSort-04"
-        Dim datelast As Date   'Immer 00:00
-        Dim datefile As Long
-        Dim x As Integer = 0
-        Dim y As Integer = 0
-        Dim z As Integer = 0
-        For Each tmpdates As String In Split(strDates, ",")
-            With Split(Trim(tmpdates), " ")
+        Dim minDate As Date   'Immer 00:00
+        Dim maxCount As Long
+        Dim catIndex As Integer = 0
+        Dim renamed As Integer = 0
+        Dim number As Integer = 0
+        For Each pair As String In Split(strDates, ",")
+            With Split(Trim(pair), " ")
                 If .GetValue(0) = "*" Then
                     ' Nothing is the smallest Date, so every catalog passes the date test.
-                    datelast = Nothing
+                    minDate = Nothing
                 Else
                     ' The en-CA culture fixes how the date is read, whatever the user's locale.
-                    datelast = DateTime.Parse(.GetValue(0), System.Globalization.CultureInfo.CreateSpecificCulture("en-CA"))
+                    minDate = DateTime.Parse(.GetValue(0), System.Globalization.CultureInfo.CreateSpecificCulture("en-CA"))
                 End If
                 If .GetValue(1) = "*" Then
-                    datefile = -1
+                    maxCount = -1
                 Else
-                    datefile = .GetValue(1)
+                    maxCount = .GetValue(1)
                 End If
             End With
             errstep = "catSort-05"
-            y = 0
+            renamed = 0
             ' -1 stands for "*", which means no limit on count, so only the date ends this pair.
-            Do Until x > tmpstringarray.GetUpperBound(0) Or (Not datefile = -1 And y >= datefile)
-                If tmpdate(x) >= datelast Then
+            Do Until catIndex > catalogs.GetUpperBound(0) Or (Not maxCount = -1 And renamed >= maxCount)
+                If catalogDates(catIndex) >= minDate Then
                     If My.Forms.optionen.NewCatRename.Checked Then
-                        Rename(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", returnpath & "\i386\svcpack\" & formatExplorer(z) & ".CAT")
+                        Rename(returnpath & "\i386\svcpack\" & catalogs(catIndex) & ".cat", returnpath & "\i386\svcpack\" & formatExplorer(number) & ".CAT")
                     Else
-                        Rename(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat", returnpath & "\i386\svcpack\" & z.ToString("000") & ".CAT")
+                        Rename(returnpath & "\i386\svcpack\" & catalogs(catIndex) & ".cat", returnpath & "\i386\svcpack\" & number.ToString("000") & ".CAT")
                     End If
-                    x += 1
-                    y += 1
-                    ' z is not reset between pairs, so numbering carries on across all pairs
+                    catIndex += 1
+                    renamed += 1
+                    ' number is not reset between pairs, so numbering carries on across all pairs
                     ' without repeats.
-                    z += 1
+                    number += 1
                 Else
                     Exit Do
                 End If
             Loop
-            Do Until x > tmpstringarray.GetUpperBound(0) OrElse tmpdate(x) < datelast
-                DelFileIfExist(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat")
-                deletedpacks = deletedpacks & tmpstringarray(x) & ".cat" & vbNewLine
-                x += 1
+            Do Until catIndex > catalogs.GetUpperBound(0) OrElse catalogDates(catIndex) < minDate
+                DelFileIfExist(returnpath & "\i386\svcpack\" & catalogs(catIndex) & ".cat")
+                deletedpacks = deletedpacks & catalogs(catIndex) & ".cat" & vbNewLine
+                catIndex += 1
             Loop
         Next
         errstep = "catSort-06"
-        Do Until x > tmpstringarray.GetUpperBound(0)
-            DelFileIfExist(returnpath & "\i386\svcpack\" & tmpstringarray(x) & ".cat")
-            deletedpacks = deletedpacks & tmpstringarray(x) & ".cat" & vbNewLine
-            x += 1
+        Do Until catIndex > catalogs.GetUpperBound(0)
+            DelFileIfExist(returnpath & "\i386\svcpack\" & catalogs(catIndex) & ".cat")
+            deletedpacks = deletedpacks & catalogs(catIndex) & ".cat" & vbNewLine
+            catIndex += 1
         Loop
         errstep = "catSort-07"
         ' deleted.txt is written only when something was deleted. It then includes KB900462.cat,
@@ -821,34 +816,34 @@ trueexit:
     ''' </summary>
     Public Sub WriteSvcpackINF()
         errstep = "writeSvcpackINF"
-        Dim tmpArray() As String
-        Dim y As Integer
+        Dim catalogs() As String
+        Dim i As Integer
         With My.Computer.FileSystem.GetFiles(returnpath & "\i386\svcpack", FileIO.SearchOption.SearchTopLevelOnly, "*.CAT", "*.cat")
-            ReDim tmpArray(0 To .Count - 1)
-            .CopyTo(tmpArray, 0)
+            ReDim catalogs(0 To .Count - 1)
+            .CopyTo(catalogs, 0)
         End With
-        Array.Sort(tmpArray, New sortExplorer)
+        Array.Sort(catalogs, New sortExplorer)
         errstep = "writeSvcpackINF-01"
-        Dim tmpwrite As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\svcpack.inf", False, System.Text.Encoding.ASCII)
-        tmpwrite.WriteLine("[Version]")
-        tmpwrite.WriteLine("Signature=""$Windows NT$""")
-        tmpwrite.WriteLine("MajorVersion=5")
-        tmpwrite.WriteLine("MinorVersion=1")
-        tmpwrite.WriteLine("BuildNumber=2600")
-        tmpwrite.WriteLine("")
-        tmpwrite.WriteLine("[SetupData]")
-        tmpwrite.WriteLine("CatalogSubDir=""\i386\svcpack""")
-        tmpwrite.WriteLine("")
-        tmpwrite.WriteLine("[ProductCatalogsToInstall]")
+        Dim svcpack As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\svcpack.inf", False, System.Text.Encoding.ASCII)
+        svcpack.WriteLine("[Version]")
+        svcpack.WriteLine("Signature=""$Windows NT$""")
+        svcpack.WriteLine("MajorVersion=5")
+        svcpack.WriteLine("MinorVersion=1")
+        svcpack.WriteLine("BuildNumber=2600")
+        svcpack.WriteLine("")
+        svcpack.WriteLine("[SetupData]")
+        svcpack.WriteLine("CatalogSubDir=""\i386\svcpack""")
+        svcpack.WriteLine("")
+        svcpack.WriteLine("[ProductCatalogsToInstall]")
         errstep = "writeSvcpackINF-05"
-        For y = 0 To UBound(tmpArray)
-            tmpwrite.WriteLine(UCase(Path.GetFileName(tmpArray(y))))
+        For i = 0 To UBound(catalogs)
+            svcpack.WriteLine(UCase(Path.GetFileName(catalogs(i))))
         Next
-        tmpwrite.WriteLine("")
-        tmpwrite.WriteLine("[SetupHotfixesToRun]")
+        svcpack.WriteLine("")
+        svcpack.WriteLine("[SetupHotfixesToRun]")
 
-        tmpwrite.Close()
-        tmpwrite = Nothing
+        svcpack.Close()
+        svcpack = Nothing
         DelFileIfExist(returnpath & "\svcpack.txt")
     End Sub
 
