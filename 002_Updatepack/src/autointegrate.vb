@@ -17,7 +17,7 @@ Public Class autointegrate
     ''' folders) that earlier steps fill.
     ''' </summary>
     Private Sub autointegrate_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-On Error GoTo L0
+On Error GoTo errorhandle
         Me.Icon = willkommen.Icon
         ' The window is shown and painted before the long work starts inside Load.
         Me.Show()
@@ -44,18 +44,18 @@ On Error GoTo L0
         'Schreibschutz Aufheben
         errstep = "nlite-01"
         title.Text = "1/7: Schreibschutz entfernen"
-        Dim RO1 As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(returnpath & "\", FileIO.SearchOption.SearchAllSubDirectories, "*")
+        Dim allFiles As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(returnpath & "\", FileIO.SearchOption.SearchAllSubDirectories, "*")
         Application.DoEvents()
 
-        For RO1c = 0 To RO1.Count - 1
+        For i = 0 To allFiles.Count - 1
             Application.DoEvents()
 
             ' Only the ReadOnly bit is cleared; all other attributes are kept.
-            SetAttr(RO1.Item(RO1c), GetAttr(RO1.Item(RO1c)) And (Not FileAttribute.ReadOnly))
+            SetAttr(allFiles.Item(i), GetAttr(allFiles.Item(i)) And (Not FileAttribute.ReadOnly))
 
             Application.DoEvents()
         Next
-        RO1 = Nothing
+        allFiles = Nothing
         stat.Text = "100 %"
 
         'Kopieren und Pathfiles Legen
@@ -84,8 +84,8 @@ On Error GoTo L0
         ' kb_delete.txt is a one-shot marker: the catalogs are removed and the marker is deleted,
         ' so the next run does not repeat this.
         If File.Exists(returnpath & "\kb_delete.txt") Then
-            For Each FileUnten As String In My.Computer.FileSystem.GetFiles(returnpath & "\I386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "KB*.CAT", "KB*.cat")
-                DelFileIfExist(FileUnten)
+            For Each catalog As String In My.Computer.FileSystem.GetFiles(returnpath & "\I386\svcpack\", FileIO.SearchOption.SearchTopLevelOnly, "KB*.CAT", "KB*.cat")
+                DelFileIfExist(catalog)
             Next
 
             DelFileIfExist(returnpath & "\kb_delete.txt")
@@ -229,12 +229,12 @@ On Error GoTo L0
 
         ' Files named under KeepUncompressed leave NEW before step 7, so the compression passes
         ' that read NEW never touch them and they stay uncompressed in I386.
-        Dim inis As INIFile = New INIFile(Application.StartupPath & "\entries.ini", Nothing, Nothing)
-        Dim s As INISection = inis("KeepUncompressed")
-        For i = 0 To s.Count - 1
-            MoveFileIfExist(returnpath & "\I386\NEW\" & s.Item(i), returnpath & "\I386\" & s.Item(i))
+        Dim entries As INIFile = New INIFile(Application.StartupPath & "\entries.ini", Nothing, Nothing)
+        Dim keep As INISection = entries("KeepUncompressed")
+        For i = 0 To keep.Count - 1
+            MoveFileIfExist(returnpath & "\I386\NEW\" & keep.Item(i), returnpath & "\I386\" & keep.Item(i))
         Next
-        s = Nothing
+        keep = Nothing
 
         ' Removed from NEW, so step 7 never brings these two files into I386.
         DelFileIfExist(returnpath & "\I386\NEW\msmsgs.exe")
@@ -274,11 +274,11 @@ On Error GoTo L0
                 errstep = "nlite-16"
 
                 ' Opened for appending, so this section is added at the end on every run.
-                Dim data9 As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\dosnet.inf", True, System.Text.Encoding.ASCII)
-                data9.WriteLine("[OptionalSrcDirs]")
-                data9.WriteLine("svcpack")
-                data9.Close()
-                data9 = Nothing
+                Dim dosnet As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\dosnet.inf", True, System.Text.Encoding.ASCII)
+                dosnet.WriteLine("[OptionalSrcDirs]")
+                dosnet.WriteLine("svcpack")
+                dosnet.Close()
+                dosnet = Nothing
 
                 'nur wenn inifiles vorhanden
                 If File.Exists(returnpath & "\inifiles.txt") Then
@@ -397,43 +397,43 @@ On Error GoTo L0
         Dim Command As String = ""
 
         If File.Exists(returnpath & "\inifiles.txt") Then
-            Dim inis2 As INIFile = New INIFile(returnpath & "\inifiles.txt", Nothing, Nothing)
+            Dim commands As INIFile = New INIFile(returnpath & "\inifiles.txt", Nothing, Nothing)
             ' Surrounding blanks are removed; an empty result means no serepack.bat and no
             ' GuiRunOnce entry.
-            Command = Trim(inis2("GUIRUNONCE").getText)
+            Command = Trim(commands("GUIRUNONCE").getText)
         End If
 
         If Command <> "" Then
             ' Overwritten, not appended, so the batch file holds only this run's command.
-            Dim data6 As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\serepack.bat", False, System.Text.Encoding.ASCII)
-            data6.WriteLine("@echo Off")
-            data6.WriteLine(Command)
-            data6.WriteLine("EXIT")
-            data6.Close()
-            data6 = Nothing
+            Dim serepack As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\serepack.bat", False, System.Text.Encoding.ASCII)
+            serepack.WriteLine("@echo Off")
+            serepack.WriteLine(Command)
+            serepack.WriteLine("EXIT")
+            serepack.Close()
+            serepack = Nothing
 
             'winnt.sif Schreiben
-            Dim data2 As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\winnt.sif", True, System.Text.Encoding.ASCII)
-            data2.WriteLine("[GuiRunOnce]")
+            Dim winnt As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\I386\winnt.sif", True, System.Text.Encoding.ASCII)
+            winnt.WriteLine("[GuiRunOnce]")
             ' The doubled quotes write the path wrapped in literal quotes.
-            data2.WriteLine("""%windir%\system32\serepack.bat""" & "")
-            data2.WriteLine("")
-            data2.Close()
-            data2 = Nothing
+            winnt.WriteLine("""%windir%\system32\serepack.bat""" & "")
+            winnt.WriteLine("")
+            winnt.Close()
+            winnt = Nothing
         Else
             'serepack.bat Löschen
             DelFileIfExist(returnpath & "\I386\serepack.bat")
 
             'txtsetup Einträge Entfernen
-            Dim data3 As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\inifiles.txt", False, System.Text.Encoding.ASCII)
-            data3.WriteLine("[TXTSETUP_Remove]")
-            data3.WriteLine("serepack.bat = 1,,,,,,,2,0,0")
-            data3.WriteLine("")
-            data3.WriteLine("[DOSNET_Remove]")
-            data3.WriteLine("d1,serepack.bat")
-            data3.WriteLine("")
-            data3.Close()
-            data3 = Nothing
+            Dim removeLines As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\inifiles.txt", False, System.Text.Encoding.ASCII)
+            removeLines.WriteLine("[TXTSETUP_Remove]")
+            removeLines.WriteLine("serepack.bat = 1,,,,,,,2,0,0")
+            removeLines.WriteLine("")
+            removeLines.WriteLine("[DOSNET_Remove]")
+            removeLines.WriteLine("d1,serepack.bat")
+            removeLines.WriteLine("")
+            removeLines.Close()
+            removeLines = Nothing
 
             If File.Exists(returnpath & "\inifiles.txt") Then
                 EditFiles(returnpath & "\inifiles.txt", Application.StartupPath & "\entries.ini", "TXTSETUP_Remove", "TXTSETUP_Remove", tmode.combinesections, False, False)
@@ -460,35 +460,35 @@ On Error GoTo L0
 
         'Kopierte Verzeichnisse neu Packen
         Dim AnzFiles As Long
-        Dim CABe As New Process
-        Dim CABUnten As Long
-        Dim UnCAB As ReadOnlyCollection(Of String)
-        Dim Nacher As NumberFormatInfo = New NumberFormatInfo
-        Nacher.NumberGroupSeparator = ","
-        Dim _files() As String = {"DEPLOYTMP", "MMSSETUPTMP"}
-        Dim DirCount As Integer = 0
-        Dim CF As Long
+        Dim makecab As New Process
+        Dim fileIndex As Long
+        Dim cabFiles As ReadOnlyCollection(Of String)
+        Dim commaGroups As NumberFormatInfo = New NumberFormatInfo
+        commaGroups.NumberGroupSeparator = ","
+        Dim cabFolders() As String = {"DEPLOYTMP", "MMSSETUPTMP"}
+        Dim dropped As Integer = 0
+        Dim index As Long
 
         ' Drops folders that are missing or have no top-level files, shifting the rest left by the
-        ' number dropped so far. Example: DEPLOYTMP missing gives DirCount 1, MMSSETUPTMP moves to
+        ' number dropped so far. Example: DEPLOYTMP missing gives dropped 1, MMSSETUPTMP moves to
         ' index 0, and ReDim to UBound 0 leaves {"MMSSETUPTMP"}. If both are missing, ReDim to -1
         ' leaves an empty array and the loops below do nothing.
-        For CF = 0 To UBound(_files)
+        For index = 0 To UBound(cabFolders)
             ' GetFiles without a search option lists only the top level, so files in subfolders
             ' are neither counted nor packed.
-            If Not My.Computer.FileSystem.DirectoryExists(returnpath & "\" & _files(CF)) OrElse My.Computer.FileSystem.GetFiles(returnpath & "\" & _files(CF)).Count = 0 Then
-                DirCount = DirCount + 1
-            ElseIf DirCount > 0 Then
-                _files(CF - DirCount) = _files(CF)
+            If Not My.Computer.FileSystem.DirectoryExists(returnpath & "\" & cabFolders(index)) OrElse My.Computer.FileSystem.GetFiles(returnpath & "\" & cabFolders(index)).Count = 0 Then
+                dropped = dropped + 1
+            ElseIf dropped > 0 Then
+                cabFolders(index - dropped) = cabFolders(index)
             End If
         Next
-        ReDim Preserve _files(UBound(_files) - DirCount)
+        ReDim Preserve cabFolders(UBound(cabFolders) - dropped)
 
 
         errstep = "nlite-23"
 
-        For CF = 0 To UBound(_files)
-            AnzFiles = AnzFiles + My.Computer.FileSystem.GetFiles(returnpath & "\" & _files(CF)).Count
+        For index = 0 To UBound(cabFolders)
+            AnzFiles = AnzFiles + My.Computer.FileSystem.GetFiles(returnpath & "\" & cabFolders(index)).Count
         Next
         pbar1.Maximum = AnzFiles
         AnzFiles = 0
@@ -496,12 +496,12 @@ On Error GoTo L0
 
         errstep = "nlite-24"
 
-        For CF = 0 To UBound(_files)
+        For index = 0 To UBound(cabFolders)
             ' Mid cuts the trailing "TMP": "DEPLOYTMP" gives DEPLOY.ddf and DEPLOY.cab.
-            detail.Text = "" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".CAB neu Packen:"
-            Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".ddf", False, System.Text.Encoding.ASCII)
+            detail.Text = "" & Mid(cabFolders(index), 1, cabFolders(index).Length - 3) & ".CAB neu Packen:"
+            Dim DiskDir As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(returnpath & "\" & Mid(cabFolders(index), 1, cabFolders(index).Length - 3) & ".ddf", False, System.Text.Encoding.ASCII)
             DiskDir.WriteLine(".Set Cabinet=on")
-            DiskDir.WriteLine(".Set CabinetNameTemplate=" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".cab")
+            DiskDir.WriteLine(".Set CabinetNameTemplate=" & Mid(cabFolders(index), 1, cabFolders(index).Length - 3) & ".cab")
             DiskDir.WriteLine(".Set Compress=on")
             DiskDir.WriteLine(".Set CompressionMemory=21")
             DiskDir.WriteLine(".Set CompressionType=LZX")
@@ -513,20 +513,20 @@ On Error GoTo L0
             DiskDir.WriteLine(".Set InfFileName=NUL")
             DiskDir.WriteLine(".Set MaxDiskSize=CDROM")
             DiskDir.WriteLine(".Set RptFileName=NUL")
-            UnCAB = My.Computer.FileSystem.GetFiles(returnpath & "\" & _files(CF))
+            cabFiles = My.Computer.FileSystem.GetFiles(returnpath & "\" & cabFolders(index))
 
-            For CABUnten = 0 To UnCAB.Count - 1
-                DiskDir.WriteLine("""" & UnCAB.Item(CABUnten) & """")
+            For fileIndex = 0 To cabFiles.Count - 1
+                DiskDir.WriteLine("""" & cabFiles.Item(fileIndex) & """")
             Next
 
             DiskDir.Close()
             DiskDir = Nothing
             errstep = "nlite-25"
 
-            With CABe.StartInfo
-                detail.Text = _files(CF)
+            With makecab.StartInfo
+                detail.Text = cabFolders(index)
                 .FileName = "MAKECAB"
-                .Arguments = "/f """ & returnpath & "\" & Mid(_files(CF), 1, _files(CF).Length - 3) & ".ddf"""
+                .Arguments = "/f """ & returnpath & "\" & Mid(cabFolders(index), 1, cabFolders(index).Length - 3) & ".ddf"""
                 .CreateNoWindow = True
                 .RedirectStandardInput = True
                 .RedirectStandardOutput = True
@@ -536,21 +536,21 @@ On Error GoTo L0
 
             errstep = "nlite-26"
 
-            CABe.Start()
+            makecab.Start()
             Dim ErrRead As StreamReader
             Dim StdWriter As StreamWriter
             Dim StdReader As StreamReader
             Dim CurReadLine As String
             Dim StrStart As Integer
             Dim StrEnd As Integer
-            Dim CurFileUnten As Integer
+            Dim fileNumber As Integer
 
-            StdWriter = CABe.StandardInput
+            StdWriter = makecab.StandardInput
             StdWriter.AutoFlush = True
-            StdReader = CABe.StandardOutput
-            ErrRead = CABe.StandardError
+            StdReader = makecab.StandardOutput
+            ErrRead = makecab.StandardError
 
-            Do While Not CABe.HasExited
+            Do While Not makecab.HasExited
                 CurReadLine = StdReader.ReadLine
                 detail.Text = CurReadLine
 
@@ -559,19 +559,19 @@ On Error GoTo L0
                     errstep = "nlite-27"
 
                     ' MAKECAB writes progress lines ending in "(n of N)", with thousands grouped
-                    ' by commas. Nacher fixes that separator whatever the UI culture is, so 1234
+                    ' by commas. commaGroups fixes that separator whatever the UI culture is, so 1234
                     ' files match " of 1,234)". "#,###" gives an empty string for 0, but no empty
                     ' folder reaches this loop.
-                    If CurReadLine.EndsWith(" of " & UnCAB.Count.ToString("#,###", Nacher) & ")") Then
+                    If CurReadLine.EndsWith(" of " & cabFiles.Count.ToString("#,###", commaGroups) & ")") Then
                         StrStart = CurReadLine.LastIndexOf("(")
                         StrEnd = CurReadLine.IndexOf(" ", StrStart)
                         ' Worked example: "(1,017 of 1,234)" gives the text "1,017", which becomes
                         ' 1017 once the commas are stripped.
-                        CurFileUnten = CInt(CurReadLine.Substring(StrStart + 1, StrEnd - StrStart - 1).Replace(",", ""))
+                        fileNumber = CInt(CurReadLine.Substring(StrStart + 1, StrEnd - StrStart - 1).Replace(",", ""))
                         ' AnzFiles offsets by the files in earlier cabinets, so one bar spans all
                         ' of them. Example: DEPLOY has 50 files and MMSSETUP 20, so Maximum is 70.
                         ' "(5 of 20)" in the second cabinet sets 50 + 5 - 1 = 54.
-                        pbar1.Value = AnzFiles + CurFileUnten - 1
+                        pbar1.Value = AnzFiles + fileNumber - 1
                     End If
 
                     ' Example: 54 / 70 * 100 = 77.14, stored as 77 in the Long. The loop only runs
@@ -587,9 +587,9 @@ On Error GoTo L0
             StdWriter.Close()
             StdReader.Close()
             ErrRead.Close()
-            CABe.Close()
+            makecab.Close()
 
-            AnzFiles = AnzFiles + UnCAB.Count
+            AnzFiles = AnzFiles + cabFiles.Count
         Next
 
         errstep = "nlite-28"
@@ -613,8 +613,8 @@ On Error GoTo L0
 
         errstep = "nlite-31"
 
-        For Each DDFLine As String In My.Computer.FileSystem.GetFiles(returnpath, FileIO.SearchOption.SearchTopLevelOnly, "*.ddf")
-            DelFileIfExist(DDFLine)
+        For Each ddfFile As String In My.Computer.FileSystem.GetFiles(returnpath, FileIO.SearchOption.SearchTopLevelOnly, "*.ddf")
+            DelFileIfExist(ddfFile)
         Next
 
         errstep = "nlite-32"
@@ -624,10 +624,10 @@ On Error GoTo L0
 ' Every error jumps here. The dialog is shown and Resume Next carries on with the statement after
 ' the failing one, so one broken step never stops the later ones. errstep only labels the stage
 ' that was running, and the End just above keeps the normal path out of this handler.
-L0:
-Dim newerr As New errorhandling(Err.GetException())
-newerr.ShowDialog(Me)
-newerr = Nothing
+errorhandle:
+Dim ErrForm As New errorhandling(Err.GetException())
+ErrForm.ShowDialog(Me)
+ErrForm = Nothing
 Resume Next
     End Sub
 End Class
