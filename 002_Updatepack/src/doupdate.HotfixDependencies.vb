@@ -5,20 +5,20 @@ Partial Public Class doupdate
 
     Dim inst_newFixes As Collection ' Listen der benötigten Updates
     Dim dotest As Boolean
-    Dim a As String
-    Dim c As Boolean
+    Dim depList As String
+    Dim skipHotfixCheck As Boolean
 
     Private Sub CheckedListBox2_ItemCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.ItemCheckEventArgs) Handles CheckedListBox2.ItemCheck
         On Error GoTo err
         ' Anzahl der ausgewählten Updates anzeigen
-        If c Then
-            c = False
+        If skipHotfixCheck Then
+            skipHotfixCheck = False
             Exit Sub
         End If
         ' Counted once this change and those it brings have been applied.
         BeginInvoke(New MethodInvoker(AddressOf showCheckedCounts))
         ' While notChecked is set, the click is undone by keeping the current state.
-        ' CheckedListBox3_Click sets it when a click lands more than 15 pixels right of the list's
+        ' CheckedListBox2_Click sets it when a click lands more than 15 pixels right of the list's
         ' edge.
         If notChecked Then
             e.NewValue = e.CurrentValue
@@ -39,7 +39,7 @@ Partial Public Class doupdate
                             ' If this hotfix supplies the file itself, there is nothing to depend
                             ' on.
                             If newFixes(Item).hotfix <> CheckedListBox2.Items(e.Index) Then
-                                a &= CheckedListBox2.Items(e.Index) & " -> " & newFixes(Item).hotfix & vbNewLine
+                                depList &= CheckedListBox2.Items(e.Index) & " -> " & newFixes(Item).hotfix & vbNewLine
                                 ' Checking the supplying hotfix raises ItemCheck for it too, so
                                 ' its own dependencies are checked in a chain.
                                 CheckedListBox2.SetItemChecked(CheckedListBox2.Items.IndexOf(newFixes(Item).hotfix), True)
@@ -65,7 +65,7 @@ Partial Public Class doupdate
                             Exit Sub
                         End If
                     End If
-                    c = True
+                    skipHotfixCheck = True
                     CheckedListBox2.SetItemChecked(e.Index, False)
                     For Each Item As String In dependencies(e.Index)
                         CheckedListBox2.SetItemChecked(CheckedListBox2.Items.IndexOf(Item), False)
@@ -174,8 +174,8 @@ err:
     Private Sub CheckedListBox3_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckedListBox3.Click
         ' The search starts at TopIndex because items above it are not visible. Any click outside
         ' an item, or within 15 pixels of the edge, clears notChecked.
-        For coun As Integer = CheckedListBox3.TopIndex To CheckedListBox3.Items.Count - 1
-            If CheckedListBox3.RectangleToScreen(CheckedListBox3.GetItemRectangle(coun)).Contains(Control.MousePosition) Then
+        For i As Integer = CheckedListBox3.TopIndex To CheckedListBox3.Items.Count - 1
+            If CheckedListBox3.RectangleToScreen(CheckedListBox3.GetItemRectangle(i)).Contains(Control.MousePosition) Then
                 If CheckedListBox3.PointToClient(Control.MousePosition).X > 15 Then
                     notChecked = True
                     Exit Sub

@@ -7,8 +7,6 @@ Partial Public Class doupdate
         Dim Version As String
         Dim Hotfix As String
     End Structure
-    Private IniDatei As String
-    Private d As Boolean
 
     Friend WithEvents ListView3 As System.Windows.Forms.ListView
 
@@ -28,11 +26,10 @@ Partial Public Class doupdate
         Dim files As New Collection
         Dim j As Integer
         Dim k As Integer
-        Dim filestr As String
+        Dim regSections As String
         Dim Hotfix As String
-        Dim FolderName As String
         Dim filename As String
-        Dim Hfilestr As String
+        Dim regSection As String
         Dim i, l, x, y As Integer
 
         Dim iniDB As New INIFile(Application.StartupPath + "\Updatepack.ini", Nothing, Nothing)
@@ -43,7 +40,7 @@ Partial Public Class doupdate
 
 
         Dim RegDelSec As INISection
-        Dim HotDB As INISection
+        Dim hotfixFiles As INISection
         Dim hotfixstr As String
 
         For k = 0 To (CheckedListBox2.Items.Count - 1)
@@ -53,17 +50,17 @@ Partial Public Class doupdate
 
                 ' The value is an optional comma-separated list of further entry names owned by
                 ' this hotfix. An empty value means there are none.
-                filestr = iniSec.getValue(hotfixstr)
-                If filestr.Length > 0 Then
-                    Dim parts() As String = filestr.Split(",")
+                regSections = iniSec.getValue(hotfixstr)
+                If regSections.Length > 0 Then
+                    Dim parts() As String = regSections.Split(",")
                     Dim it As Integer = 0
                     While (it < parts.Length)
-                        Hfilestr = parts(it)
-                        If RegFile.Contains(Hfilestr) = True Then
-                            RegFile.Delete(Hfilestr)
+                        regSection = parts(it)
+                        If RegFile.Contains(regSection) = True Then
+                            RegFile.Delete(regSection)
                             ' Only names already present are touched. The name is removed and
                             ' added again, not just removed, so the entry still exists afterwards.
-                            RegFile.Add(Hfilestr)
+                            RegFile.Add(regSection)
                         End If
                         it += 1
                     End While
@@ -107,26 +104,26 @@ Partial Public Class doupdate
         ' First build the set of every file named by any hotfix. The loop that follows then takes
         ' out the files of checked hotfixes, so only files used solely by unchecked hotfixes get
         ' deleted. A file shared with a checked hotfix is kept.
-        HotDB = iniDB("Hotfix.Files")
-        For j = 0 To HotDB.Count - 1
+        hotfixFiles = iniDB("Hotfix.Files")
+        For j = 0 To hotfixFiles.Count - 1
             ' The lazy pattern strips each parenthesised part on its own, so "a.dll(x),b.sys(y)"
             ' becomes "a.dll,b.sys". A greedy pattern would also swallow the "b.sys" between the
             ' two groups.
-            Dim str As String = Regex.Replace(HotDB.getValue(j), "\(.*?\)", "")
+            Dim str As String = Regex.Replace(hotfixFiles.getValue(j), "\(.*?\)", "")
             Dim parts() As String = str.Split(",")
-            For Each Hotfix In parts
+            For Each filename In parts
                 Application.DoEvents()
-                Hotfix = LCase(Hotfix)
+                filename = LCase(filename)
                 ' Collection.Add throws on a key that already exists, so a file listed by several
                 ' hotfixes must be checked before it is added.
-                If files.Contains(Hotfix) <> True Then
-                    files.Add(Hotfix, Hotfix)
+                If files.Contains(filename) <> True Then
+                    files.Add(filename, filename)
                 End If
             Next
         Next
 
-        For Each FolderName In CheckedListBox2.CheckedItems
-            Dim str As String = Regex.Replace(HotDB.getValue(FolderName), "\(.*?\)", "")
+        For Each Hotfix In CheckedListBox2.CheckedItems
+            Dim str As String = Regex.Replace(hotfixFiles.getValue(Hotfix), "\(.*?\)", "")
             Dim parts() As String = str.Split(",")
             For Each filename In parts
                 Application.DoEvents()
@@ -134,21 +131,21 @@ Partial Public Class doupdate
                 If files.Contains(filename) = True Then files.Remove(filename)
             Next
         Next
-        Dim EntryIni_Obj As New INIFile(Application.StartupPath + "\entries.ini", Nothing, Nothing)
+        Dim entries As New INIFile(Application.StartupPath + "\entries.ini", Nothing, Nothing)
         ' For each leftover file, drop every entries.ini line that mentions it (case-insensitive
         ' substring), then delete the file from SERETMP.
         For Each filename In files
-            For y = 0 To EntryIni_Obj.Count - 1
+            For y = 0 To entries.Count - 1
                 ' Backwards for the same reason as above: removals must not skip the next line.
-                For i = (EntryIni_Obj(y).Count - 1) To 0 Step -1
+                For i = (entries(y).Count - 1) To 0 Step -1
                     Application.DoEvents()
-                    If EntryIni_Obj(y)(i).ToLower.IndexOf(LCase(filename)) <> -1 Then EntryIni_Obj(y).Remove(i)
+                    If entries(y)(i).ToLower.IndexOf(LCase(filename)) <> -1 Then entries(y).Remove(i)
                 Next
             Next
             DelFileIfExist(returnpath & "\SERETMP\" & filename)
         Next
-        EntryIni_Obj.writeToFile()
-        EntryIni_Obj = Nothing
+        entries.writeToFile()
+        entries = Nothing
         Application.DoEvents()
         ' Catalog files are usually named after the hotfix. The branches below list the exceptions
         ' where one hotfix owns differently named or several catalogs.
@@ -178,7 +175,7 @@ Partial Public Class doupdate
                 End If
             End If
         Next
-        HotDB = Nothing
+        hotfixFiles = Nothing
         iniDB = Nothing
         Application.DoEvents()
         wait.Hide()
@@ -196,9 +193,9 @@ Partial Public Class doupdate
 ' After the error dialog, Resume Next continues with the statement after the failing one. One
 ' failed step therefore does not abort the whole run.
 error1:
-        Dim mymsg As New errorhandling(Err.GetException())
-        mymsg.ShowDialog(Me)
-        mymsg = Nothing
+        Dim ErrForm As New errorhandling(Err.GetException())
+        ErrForm.ShowDialog(Me)
+        ErrForm = Nothing
         Resume Next
 weiter1:
     End Sub
@@ -259,9 +256,7 @@ weiter1:
                     ' several rows sharing one Tag.
                     For Each inipath In My.Computer.FileSystem.GetFiles(returnpath & "\ADDONSTMP\" & Path.GetFileNameWithoutExtension(filename), FileIO.SearchOption.SearchAllSubDirectories, "*.ini")
                         If isEntriesIni(inipath) = True Then
-                            ' Holds only the most recently found entries ini.
-                            IniDatei = inipath
-                            Dim iniDB As New INIFile(IniDatei, Nothing, Nothing)
+                            Dim iniDB As New INIFile(inipath, Nothing, Nothing)
                             Dim iniSec As INISection = iniDB("general")
                             lvitem = New ListViewItem(iniSec.getValue("title"), 0)
                             lvitem.SubItems.Add(iniSec.getValue("version"))
@@ -287,9 +282,9 @@ weiter1:
         End If
         GoTo weiter1
 error1:
-        Dim mymsg As New errorhandling(Err.GetException())
-        mymsg.ShowDialog(Me)
-        mymsg = Nothing
+        Dim ErrForm As New errorhandling(Err.GetException())
+        ErrForm.ShowDialog(Me)
+        ErrForm = Nothing
         Resume Next
 weiter1:
     End Sub
@@ -335,8 +330,7 @@ weiter1:
                         ShellX("""" & Application.StartupPath & "\Other\7z.exe"" x """ & filename & """ -o""" & returnpath & "\ADDONSTMP\" & Path.GetFileNameWithoutExtension(filename) & """", False, AppWinStyle.Hide, True)
                         For Each inipath In My.Computer.FileSystem.GetFiles(returnpath & "\ADDONSTMP\" & Path.GetFileNameWithoutExtension(filename), FileIO.SearchOption.SearchAllSubDirectories, "*.ini")
                             If isEntriesIni(inipath) = True Then
-                                IniDatei = inipath
-                                Dim iniDB As New INIFile(IniDatei, Nothing, Nothing)
+                                Dim iniDB As New INIFile(inipath, Nothing, Nothing)
                                 Dim iniSec As INISection = iniDB("general")
                                 lvitem = New ListViewItem(iniSec.getValue("title"), 0)
                                 lvitem.SubItems.Add(iniSec.getValue("version"))
@@ -363,9 +357,9 @@ weiter1:
         End If
         GoTo weiter1
 error1:
-        Dim mymsg As New errorhandling(Err.GetException())
-        mymsg.ShowDialog(Me)
-        mymsg = Nothing
+        Dim ErrForm As New errorhandling(Err.GetException())
+        ErrForm.ShowDialog(Me)
+        ErrForm = Nothing
         Resume Next
 weiter1:
     End Sub

@@ -62,13 +62,13 @@ Partial Public Class doupdate
         ElseIf e.NewValue = CheckState.Unchecked Then
             ' Unchecking a hotfix that others depend on unchecks those dependents as well.
             If inst_dependencies(e.Index) Is Nothing = False Then
-                Dim str As String = "Folgende Hotfixes werden auch abgewählt:"
+                Dim BoxText As String = "Folgende Hotfixes werden auch abgewählt:"
                 For Each Hotfix As String In inst_dependencies(e.Index)
-                    str = str & vbNewLine & Hotfix
+                    BoxText = BoxText & vbNewLine & Hotfix
                 Next
                 ' dotest is False while a preset is applied, so no prompt appears then. Cancel
                 ' keeps the item checked.
-                If dotest = True AndAlso MsgBox(str, vbOKCancel) = MsgBoxResult.Cancel Then e.NewValue = CheckState.Checked : Exit Sub
+                If dotest = True AndAlso MsgBox(BoxText, vbOKCancel) = MsgBoxResult.Cancel Then e.NewValue = CheckState.Checked : Exit Sub
                 skipDependencyCheck = True
                 CheckedListBox3.SetItemChecked(e.Index, False)
                 For Each Hotfix As String In inst_dependencies(e.Index)
@@ -102,9 +102,9 @@ Partial Public Class doupdate
         Exit Sub
 fehlerstelle:
         ' The error is shown, then Resume Next continues with the statement after the failing one.
-        Dim Form As New errorhandling(Err.GetException)
-        Form.ShowDialog(Me)
-        Form = Nothing
+        Dim ErrForm As New errorhandling(Err.GetException)
+        ErrForm.ShowDialog(Me)
+        ErrForm = Nothing
         Resume Next
     End Sub
 
@@ -128,22 +128,22 @@ fehlerstelle:
                     fixVersion = fixVersion.Remove(fixVersion.Length - 1)
                     fixVersion = funktionen.formatVersion(fixVersion)
                     Dependency = Dependency.Substring(0, Dependency.IndexOf("("))
-                    Dim fi As FixFile = Nothing
-                    fi.Hotfix = Hotfix
-                    fi.Version = fixVersion
+                    Dim fix As FixFile = Nothing
+                    fix.Hotfix = Hotfix
+                    fix.Version = fixVersion
                     If inst_newFixes.Contains(Dependency) Then
-                        Dim fuck As Object = inst_newFixes(Dependency)
+                        Dim storedFix As Object = inst_newFixes(Dependency)
                         ' Versions are compared as strings. The hotfix with the higher version
                         ' replaces the stored one.
-                        If fuck.version < fixVersion Then
+                        If storedFix.version < fixVersion Then
                             ' A Collection entry cannot be replaced under the same key, so it is
                             ' removed and added again.
                             inst_newFixes.Remove(Dependency)
-                            inst_newFixes.Add(fi, Dependency)
+                            inst_newFixes.Add(fix, Dependency)
                         End If
-                        fuck = Nothing
+                        storedFix = Nothing
                     Else
-                        inst_newFixes.Add(fi, Dependency)
+                        inst_newFixes.Add(fix, Dependency)
                     End If
                 End If
             Next
@@ -153,9 +153,9 @@ fehlerstelle:
         ReDim inst_dependencies(CheckedListBox3.Items.Count - 1)
         Exit Sub
 fehlerstelle:
-        Dim Form As New errorhandling(Err.GetException)
-        Form.ShowDialog(Me)
-        Form = Nothing
+        Dim ErrForm As New errorhandling(Err.GetException)
+        ErrForm.ShowDialog(Me)
+        ErrForm = Nothing
         Resume Next
     End Sub
 
@@ -181,25 +181,25 @@ fehler:
 
     Private Sub ComboBox2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBox2.SelectedIndexChanged
         If File.Exists(Application.StartupPath & "\Updatepack.ini") Then
-            Dim ini2 As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini")
-            Dim list2Updates As INISection = ini2.Section("SelectedUpdates")
+            Dim ini As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini")
+            Dim selectedUpdates As INISection = ini.Section("SelectedUpdates")
             ' Preset 1 checks every item. Every other preset starts from all unchecked.
-            Dim state2 As Boolean = ComboBox2.SelectedIndex = 1
+            Dim checkAll As Boolean = ComboBox2.SelectedIndex = 1
             notChecked = False
             ' Preset 5 leaves the current checks unchanged.
             If ComboBox2.SelectedIndex = 5 Then Exit Sub
             ' Prompts are suppressed while the preset resets the list.
             dotest = False
             For i As Integer = 0 To CheckedListBox2.Items.Count - 1
-                CheckedListBox2.SetItemChecked(i, state2)
+                CheckedListBox2.SetItemChecked(i, checkAll)
             Next
             dotest = True
             ' Presets 2 and 4 also check the updates whose SelectedUpdates value is at least "2",
             ' compared as text.
             If ComboBox2.SelectedIndex = 2 Or ComboBox2.SelectedIndex = 4 Then
-                For i2 As Integer = 0 To list2Updates.Count - 1
-                    If list2Updates.getValue(i2) >= "2" Then
-                        Dim index As Integer = CheckedListBox2.Items.IndexOf(list2Updates.getKey(i2))
+                For i As Integer = 0 To selectedUpdates.Count - 1
+                    If selectedUpdates.getValue(i) >= "2" Then
+                        Dim index As Integer = CheckedListBox2.Items.IndexOf(selectedUpdates.getKey(i))
                         If index <> -1 Then
                             CheckedListBox2.SetItemChecked(index, True)
                         End If
@@ -226,20 +226,20 @@ fehler:
 
     Private Sub ComboBox3_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBox3.SelectedIndexChanged
         If File.Exists(Application.StartupPath & "\Updatepack.ini") Then
-            Dim ini2 As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini")
-            Dim list2Updates As INISection = ini2.Section("SelectedUpdates")
-            Dim state2 As Boolean = ComboBox3.SelectedIndex = 1
+            Dim ini As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini")
+            Dim selectedUpdates As INISection = ini.Section("SelectedUpdates")
+            Dim checkAll As Boolean = ComboBox3.SelectedIndex = 1
             notChecked = False
             If ComboBox3.SelectedIndex = 5 Then Exit Sub
             dotest = False
             For i As Integer = 0 To CheckedListBox3.Items.Count - 1
-                CheckedListBox3.SetItemChecked(i, state2)
+                CheckedListBox3.SetItemChecked(i, checkAll)
             Next
             dotest = True
             If ComboBox3.SelectedIndex = 2 Or ComboBox3.SelectedIndex = 4 Then
-                For i2 As Integer = 0 To list2Updates.Count - 1
-                    If list2Updates.getValue(i2) >= "2" Then
-                        Dim index As Integer = CheckedListBox3.Items.IndexOf(list2Updates.getKey(i2))
+                For i As Integer = 0 To selectedUpdates.Count - 1
+                    If selectedUpdates.getValue(i) >= "2" Then
+                        Dim index As Integer = CheckedListBox3.Items.IndexOf(selectedUpdates.getKey(i))
                         If index <> -1 Then
                             CheckedListBox3.SetItemChecked(index, True)
                         End If

@@ -91,7 +91,7 @@ Partial Public Class doupdate
         Dim filename As String
         Dim filever As String
         Dim fix As FixFile
-        Dim fix_s As Object
+        Dim storedFix As Object
         Dim hlp As Integer
         If System.IO.File.Exists(Application.StartupPath & "\destdirs.ini") Then
             Dim destdirs As INIFile = New INIFile(Application.StartupPath & "\destdirs.ini", Nothing, Nothing)
@@ -141,14 +141,14 @@ Partial Public Class doupdate
                         fix.Version = filever
 
                         If newFixes.Contains(filename) Then
-                            fix_s = newFixes(filename)
+                            storedFix = newFixes(filename)
                             ' The versions compare as strings after formatVersion. On equal
                             ' versions, the hotfix read first keeps the file.
-                            If fix_s.version < filever Then
+                            If storedFix.version < filever Then
                                 newFixes.Remove(filename)
                                 newFixes.Add(fix, filename)
                             End If
-                            fix_s = Nothing
+                            storedFix = Nothing
                         Else
                             newFixes.Add(fix, filename)
                         End If
@@ -193,8 +193,7 @@ weiter:
             If curdrive.DriveType = DriveType.CDRom Then
                 MsgBox("Es kann nicht direkt auf die CD Integriert werden! Bitte kopieren Sie zunächst den CD inhalt auf die Festplatte und versuchen es nochmal.", vbInformation, "Fehler")
             Else
-                Dim curdrivet As New DriveInfo(FolderBrowse.SelectedPath)
-                If curdrivet.DriveType = DriveType.Network Then
+                If curdrive.DriveType = DriveType.Network Then
                     MsgBox("Die Integration in ein Netzlaufwerk wird nicht unterstützt.", vbInformation, "Fehler")
                 Else
                     ' A top-level file matching win51*.SP<SP> must exist, so the source must
@@ -207,14 +206,14 @@ weiter:
                         ComboBox1.SelectedItem = FolderBrowse.SelectedPath
                         ' False overwrites the file. The whole list is rewritten under [DestDirs]
                         ' in the form that the load step reads back.
-                        Dim Ini As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(Application.StartupPath & "\destdirs.ini", False)
-                        Ini.WriteLine("[DestDirs]")
+                        Dim destdirs As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(Application.StartupPath & "\destdirs.ini", False)
+                        destdirs.WriteLine("[DestDirs]")
                         Dim hlp As Long
                         For hlp = 0 To ComboBox1.Items.Count - 1
-                            Ini.WriteLine("" & ComboBox1.Items(hlp) & "")
+                            destdirs.WriteLine("" & ComboBox1.Items(hlp) & "")
                         Next
-                        Ini.Close()
-                        Ini = Nothing
+                        destdirs.Close()
+                        destdirs = Nothing
                         Button3.Enabled = True
                         Button5.Enabled = True
                     End If
@@ -335,8 +334,8 @@ weiter:
     Private Sub CheckedListBox2_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckedListBox2.SelectedIndexChanged
         Me.Label8.Text = Me.CheckedListBox2.CheckedItems.Count & " von " & Me.CheckedListBox2.Items.Count
         Dim desc As String
-        Dim componente As String
-        Dim schleife As String
+        Dim FileVersion As String
+        Dim FileName As String
         If System.IO.File.Exists(Application.StartupPath & "\Updatepack.ini") Then
             Dim updIni As INIFile = New INIFile(Application.StartupPath & "\Updatepack.ini", Nothing, Nothing)
             ' The ini is read again on every selection change, using the hotfix name as the key.
@@ -345,28 +344,28 @@ weiter:
             Me.Label5.Text = "Beschreibung des Updates " & Me.CheckedListBox2.SelectedItem & ":"
             Me.ListView1.Items.Clear()
             ' This uses the same "name(version)" parsing as the load step.
-            For Each schleife In updIni("Hotfix.Files").getValue(Me.CheckedListBox2.SelectedItem).Split(New Char() {","c})
-                componente = ""
-                If schleife.EndsWith(")") Then
-                    componente = schleife.Substring(schleife.IndexOf("(") + 1)
-                    componente = componente.Remove(componente.Length - 1)
-                    schleife = schleife.Substring(0, schleife.IndexOf("("))
+            For Each FileName In updIni("Hotfix.Files").getValue(Me.CheckedListBox2.SelectedItem).Split(New Char() {","c})
+                FileVersion = ""
+                If FileName.EndsWith(")") Then
+                    FileVersion = FileName.Substring(FileName.IndexOf("(") + 1)
+                    FileVersion = FileVersion.Remove(FileVersion.Length - 1)
+                    FileName = FileName.Substring(0, FileName.IndexOf("("))
                 End If
-                Dim deplistei As ListViewItem = Me.ListView1.Items.Add(schleife)
-                If componente.Length > 0 Then
-                    deplistei.SubItems.Add(componente)
-                    componente = formatVersion(componente)
+                Dim row As ListViewItem = Me.ListView1.Items.Add(FileName)
+                If FileVersion.Length > 0 Then
+                    row.SubItems.Add(FileVersion)
+                    FileVersion = formatVersion(FileVersion)
 
                     ' If another hotfix brings the newest version of this file, its name and
                     ' version are shown as the extra columns.
-                    If newFixes.Contains(schleife) Then
-                        If newFixes(schleife).hotfix <> Me.CheckedListBox2.SelectedItem Then
-                            deplistei.SubItems.Add(newFixes(schleife).hotfix)
-                            deplistei.SubItems.Add(unformatVersion(newFixes(schleife).version))
+                    If newFixes.Contains(FileName) Then
+                        If newFixes(FileName).hotfix <> Me.CheckedListBox2.SelectedItem Then
+                            row.SubItems.Add(newFixes(FileName).hotfix)
+                            row.SubItems.Add(unformatVersion(newFixes(FileName).version))
                         End If
                     End If
                 End If
-                deplistei = Nothing
+                row = Nothing
             Next
             updIni = Nothing
         End If
