@@ -1,6 +1,7 @@
 Imports RollupCreator
 
-' RollupCreator's jobs R3 to R6, run from pack\update as Updatepack starts it.
+' RollupCreator's start, editor, quiet mode and error dialog, run from pack\update as Updatepack
+' starts it.
 Public Class RollupCreatorTests
     ' Two INF/VER pairs: KB111111.VER holds a good and a wrong-MD5 line, kb222222.ver repeats the
     ' good one; the INF files share [ProductFiles].

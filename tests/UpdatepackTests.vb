@@ -1,7 +1,7 @@
 Imports Updatepack
 Imports UpForms = Updatepack.My.MyProject
 
-' Updatepack's jobs, run from the pack folder with an XP source of the tests' own in xpsrc.
+' Updatepack's windows, run from the pack folder with an XP source of the tests' own in xpsrc.
 Public Class UpdatepackTests
     ' Three hotfixes: KB100002 brings a newer kernel32.dll than KB100001, so KB100001 depends on it.
     Private Sub MakePack()

@@ -17,7 +17,7 @@ Public Class INISection
         Else
             ' Returns the text after the first '='. A line without '=' comes back whole, because
             ' IndexOf gives -1 and the substring starts at 0.
-            Return CStr(mValues.Item(index).Substring(mValues.Item(index).IndexOf("=") + 1).Trim)
+            Return mValues.Item(index).Substring(mValues.Item(index).IndexOf("=") + 1).Trim
         End If
     End Function
     Public Function getKey(ByVal index As Integer) As String
@@ -26,7 +26,7 @@ Public Class INISection
         ElseIf mValues.Item(index).IndexOf("=") = -1 Then
             Return ""
         Else
-            Return CStr(mValues.Item(index).Substring(0, mValues.Item(index).IndexOf("=")).Trim)
+            Return mValues.Item(index).Substring(0, mValues.Item(index).IndexOf("=")).Trim
         End If
     End Function
     ''' <summary>
@@ -143,12 +143,12 @@ Public Class INISection
         Dim newtext As String
         Dim i As Integer
         Dim j As Integer
-        Dim pos As Long
+        Dim pos As Integer
         For i = 0 To values.Count - 1
             pos = values.Item(i).IndexOf("=")
             If Not pos = -1 Then
-                keyname = "%" & values.Item(i).Substring(0, CInt(pos)).Trim & "%"
-                newtext = values.Item(i).Substring(CInt(pos + 1)).Trim
+                keyname = "%" & values.Item(i).Substring(0, pos).Trim & "%"
+                newtext = values.Item(i).Substring(pos + 1).Trim
                 For j = 0 To mValues.Count - 1
                     mValues.Item(j) = mValues.Item(j).Replace(keyname, newtext)
                 Next
@@ -158,18 +158,18 @@ Public Class INISection
         removeLookalikes()
     End Sub
     Public Sub Sort()
-        Dim i(mValues.Count - 1) As String
-        mValues.CopyTo(i, 0)
+        Dim lines(mValues.Count - 1) As String
+        mValues.CopyTo(lines, 0)
         ' Array.Sort compares whole lines with the current culture's string comparison.
-        Array.Sort(i)
+        Array.Sort(lines)
         mValues.Clear()
-        mValues.AddRange(i)
+        mValues.AddRange(lines)
     End Sub
     Public Function getText() As String
-        Dim i(mValues.Count - 1) As String
-        mValues.CopyTo(i, 0)
+        Dim lines(mValues.Count - 1) As String
+        mValues.CopyTo(lines, 0)
         ' Joined with CRLF and no trailing line break; an empty section gives "".
-        Return Join(i, vbCrLf)
+        Return Join(lines, vbCrLf)
     End Function
     Public Sub setText(ByVal newText As String)
         mValues.Clear()

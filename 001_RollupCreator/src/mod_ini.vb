@@ -223,7 +223,7 @@ Public Class INIFile
         Add(values, If(aftersection Is Nothing, "", aftersection.Name))
     End Sub
     Public Sub Add(ByVal sectionname As String, ByVal index As Integer, ByVal values As INISection)
-        Dim b As New Dictionary(Of String, INISection)
+        Dim reordered As New Dictionary(Of String, INISection)
         Dim nextsection As Integer = 0
         Dim insection As INISection
         insection = Section(sectionname)
@@ -240,13 +240,13 @@ Public Class INIFile
             ' key enumeration order.
             For Each currentsection As String In mDictionary.Keys
                 If nextsection = index Then
-                    b.Add(LCase(sectionname), insection)
+                    reordered.Add(LCase(sectionname), insection)
                     nextsection += 1
                 End If
-                b.Add(currentsection, mDictionary(currentsection))
+                reordered.Add(currentsection, mDictionary(currentsection))
                 nextsection += 1
             Next
-            mDictionary = b
+            mDictionary = reordered
         End If
     End Sub
     Public Sub SortAll()
@@ -330,7 +330,7 @@ End Enum
 ''' that an edit failed.
 ''' </summary>
 Public Sub EditFiles(ByVal filefrom As String, ByVal fileto As String, ByVal sectionfrom As String, ByVal sectionto As String, ByVal mode As tmode, Optional ByVal sort As Boolean = False, Optional ByVal removecomments As Boolean = False, Optional ByVal encoding As System.Text.Encoding = Nothing)
-    Dim a As Char()
+    Dim comments As Char()
     Dim sourcefile, targetfile As INIFile
     Dim frompos As Integer
     Dim topos As Integer
@@ -338,16 +338,16 @@ Public Sub EditFiles(ByVal filefrom As String, ByVal fileto As String, ByVal sec
     Dim toposall As Integer
     If removecomments Then
         ' Without removecomments the array is empty, so no line is dropped.
-        a = {";"c, "#"c, "'"c}
+        comments = {";"c, "#"c, "'"c}
     Else
-        ReDim a(-1)
+        ReDim comments(-1)
     End If
     Try
-        sourcefile = New INIFile(filefrom, encoding, a)
+        sourcefile = New INIFile(filefrom, encoding, comments)
         targetfile = New INIFile()
         Select Case mode
             Case INIHelper.tmode.replaceplaceholders
-                targetfile.readFromFile(fileto, encoding, a)
+                targetfile.readFromFile(fileto, encoding, comments)
                 If sectionfrom.Length > 0 Then
                     If sectionto.Length > 0 Then
                         ' A named target section that does not exist stays absent.
@@ -382,20 +382,20 @@ Public Sub EditFiles(ByVal filefrom As String, ByVal fileto As String, ByVal sec
                 End If
                 targetfile.writeToFile(encoding)
             Case INIHelper.tmode.combinesections
-                targetfile.readFromFile(fileto, encoding, a)
+                targetfile.readFromFile(fileto, encoding, comments)
                 ' Creates the target section when missing; values already present move to the end.
                 targetfile.Section(sectionto) += sourcefile.Section(sectionfrom)
                 If sort Then targetfile.Section(sectionto).Sort()
                 targetfile.writeToFile(encoding)
             Case INIHelper.tmode.replacesection
-                targetfile.readFromFile(fileto, encoding, a)
+                targetfile.readFromFile(fileto, encoding, comments)
                 ' The target keeps its own header casing while its content becomes a copy of the
                 ' source section.
                 targetfile.Section(sectionto) = sourcefile.Section(sectionfrom)
                 If sort Then targetfile.Section(sectionto).Sort()
                 targetfile.writeToFile(encoding)
             Case INIHelper.tmode.deletevalues
-                targetfile.readFromFile(fileto, encoding, a)
+                targetfile.readFromFile(fileto, encoding, comments)
                 If sectionfrom = "" Then
                     If sectionto = "" Then
                         targetfile -= sourcefile
@@ -422,7 +422,7 @@ Public Sub EditFiles(ByVal filefrom As String, ByVal fileto As String, ByVal sec
                 ' throws and ends the loop; files written by earlier steps keep their changes.
                 For stepindex = 0 To sourcefile.Section(sectionfrom).Count - 1
                     With sourcefile.Section(sectionfrom).Item(stepindex).Split(","c)
-                        targetfile.readFromFile(CStr(fileto & .GetValue(0)), encoding, a)
+                        targetfile.readFromFile(CStr(fileto & .GetValue(0)), encoding, comments)
                         If targetfile.Contains(CStr(.GetValue(1))) Then
                             targetfile.Section(.GetValue(1)).add(sourcefile.Section(.GetValue(2)))
                         Else

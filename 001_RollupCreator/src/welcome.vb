@@ -49,9 +49,9 @@ error_handler:
 	End Sub
 
 	Private Sub welcome_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-		Dim order(My.Application.CommandLineArgs.Count - 1) As String
-		My.Application.CommandLineArgs.CopyTo(order, 0)
-		cmdline = LCase(Join(order))
+		Dim args(My.Application.CommandLineArgs.Count - 1) As String
+		My.Application.CommandLineArgs.CopyTo(args, 0)
+		cmdline = LCase(Join(args))
 		If cmdline = Nothing Then cmdline = ""
 		AppStartDir = Application.StartupPath
 		Dim ordner As String = AppStartDir
@@ -81,17 +81,17 @@ error_handler:
 	End Sub
 	
 	Private Sub work()
-		Dim tmpString As String
+		Dim verLines As String
 		Dim infdateien() As String
 		Dim verdateien() As String
 		Dim alleini As INIFile
 		
-		Dim sendWriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(AppStartDir & "\tmp.txt", False, System.Text.Encoding.Default)
-        sendWriter.WriteLine("[Data]")
-        sendWriter.WriteLine("version=" & version.Text)
-        sendWriter.WriteLine("name=" & RollupName.Text)
-        sendWriter.Close()
-		sendWriter = Nothing
+		Dim tmpWriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(AppStartDir & "\tmp.txt", False, System.Text.Encoding.Default)
+        tmpWriter.WriteLine("[Data]")
+        tmpWriter.WriteLine("version=" & version.Text)
+        tmpWriter.WriteLine("name=" & RollupName.Text)
+        tmpWriter.Close()
+		tmpWriter = Nothing
 		
 		If File.Exists(AppStartDir & "\rollupcreator.ini") Then
             INIHelper.EditFiles(AppStartDir & "\tmp.txt", AppStartDir & "\rollupcreator.ini", "data", "data", INIHelper.tmode.replacesection, False, False, Nothing)
@@ -116,9 +116,9 @@ error_handler:
 		
 		alleini = New INIFile
 		
-		Dim ordner As String
-		For Each ordner In infdateien
-			alleini += New INIFile(ordner)
+		Dim datei As String
+		For Each datei In infdateien
+			alleini += New INIFile(datei)
 		Next
 
         For Nr As Integer = 0 To alleini.Count - 1
@@ -126,9 +126,9 @@ error_handler:
 
         Next
 		
-		tmpString = ""
-		For Each ordner In verdateien
-			Using reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(ordner, System.Text.Encoding.Default)
+		verLines = ""
+		For Each datei In verdateien
+			Using reader As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(datei, System.Text.Encoding.Default)
 			Dim line As String
 			' The first line of each VER file is skipped.
 			reader.ReadLine()
@@ -136,17 +136,17 @@ error_handler:
 				line = LCase(reader.ReadLine())
 				' Lines are lowercased first, so the folder prefix matches in any case.
 				If line.StartsWith("sp" & SP & "qfe\") Then
-					Dim dateinameInf = Split(line, "=")(0)
+					Dim dateiname = Split(line, "=")(0)
 
 
 					' Identical lines from several VER files are kept only once.
-					If Not tmpString.Contains(line) And File.Exists(rootfolder.Text & "\" & dateinameInf) Then
-                        Dim st As String = LCase(GetMD5(rootfolder.Text & "\" & dateinameInf))
+					If Not verLines.Contains(line) And File.Exists(rootfolder.Text & "\" & dateiname) Then
+                        Dim st As String = LCase(GetMD5(rootfolder.Text & "\" & dateiname))
 						' The checksum must be the 32 characters right after "="; the computed
 						' hash is lowercased because the line already is. A line without "=" or
 						' with a shorter checksum does not match.
 						If st = Mid(line, line.IndexOf("=") + 2, 32) Then
-							tmpString &= line & ControlChars.CrLf
+							verLines &= line & ControlChars.CrLf
 						End If
 					End If
 				End If
@@ -154,6 +154,6 @@ error_handler:
 			reader.Close()
 			End Using
 		Next
-		File.WriteAllText(AppStartDir & "\sections\update-ver.txt", tmpString)
+		File.WriteAllText(AppStartDir & "\sections\update-ver.txt", verLines)
 	End Sub
 End Class

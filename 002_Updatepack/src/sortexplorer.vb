@@ -1,5 +1,3 @@
-Imports Microsoft.VisualBasic.CompilerServices
-
 ''' <summary>
 ''' Orders names naturally: runs of digits compare by their numeric value, so "file9" sorts
 ''' before "file10".
@@ -71,8 +69,4 @@ Public Class sortExplorer
 		
 		Return 0
 	End Function
-	
-	Public Sub New()
-		MyBase.New()
-	End Sub
 End Class

@@ -1,10 +1,10 @@
 Public Class willkommen
 
     Private Sub willkommen_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim order(My.Application.CommandLineArgs.Count - 1) As String
-        My.Application.CommandLineArgs.CopyTo(order, 0)
+        Dim args(My.Application.CommandLineArgs.Count - 1) As String
+        My.Application.CommandLineArgs.CopyTo(args, 0)
         ' The command line is the folder of an XP source, so its case is kept.
-        cmdline = Join(order)
+        cmdline = Join(args)
         If cmdline = Nothing Then cmdline = ""
         If cmdline <> "" Then
             ' Automatic integration: autointegrate runs all its steps in its Load and ends.
