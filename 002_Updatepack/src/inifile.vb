@@ -171,37 +171,37 @@ Public Class INIFile
 	''' Add(values).
 	''' </summary>
 	Public Shared Operator +(ByVal x As INIFile, ByVal y As INIFile) As INIFile
-		Dim k As New INIFile
-		k.Filename=x.Filename
+		Dim sectionfile As New INIFile
+		sectionfile.Filename=x.Filename
 		'IMPORTANT values out of y///
 		For z As Integer = 0 To x.Count-1
 			' The indexer Set stores value.Copy, not x's own section object.
-			k(x(z).Name) = x(z)
+			sectionfile(x(z).Name) = x(z)
 		Next
 		For z As Integer = 0 To y.Count-1
-			k.Add(y(z))
+			sectionfile.Add(y(z))
 		Next
-		Return k
+		Return sectionfile
 	End Operator
 	Public Shared Operator -(ByVal x As INIFile, ByVal y As INIFile) As INIFile
-		Dim k As New INIFile
-		k.Filename=x.Filename
+		Dim sectionfile As New INIFile
+		sectionfile.Filename=x.Filename
 		'IMPORTANT values out of y///
 		For z As Integer = 0 To x.Count-1
-			k(x(z).Name) = x(z)
-			k(x(z).Name) -= y
+			sectionfile(x(z).Name) = x(z)
+			sectionfile(x(z).Name) -= y
 		Next
-		Return k
+		Return sectionfile
 	End Operator
 	Public Shared Operator -(ByVal x As INIFile, ByVal y As INISection) As INIFile
-		Dim k As New INIFile
-		k.Filename=x.Filename
+		Dim sectionfile As New INIFile
+		sectionfile.Filename=x.Filename
 		'IMPORTANT values out of y///
 		For z As Integer = 0 To x.Count-1
-			k(x(z).Name) = x(z)
-			k(x(z).Name).Remove(y)
+			sectionfile(x(z).Name) = x(z)
+			sectionfile(x(z).Name).Remove(y)
 		Next
-		Return k
+		Return sectionfile
 	End Operator
 	''' <summary>
 	''' Clears all sections before reading. A repeated header adds its lines to the first section of
@@ -287,13 +287,13 @@ Public Class INIFile
 		End Get
 		Set(value As INISection)
 			' An existing section keeps its name spelling, and a new one takes sectionname.
-			Dim temp As INISection = value.Copy
+			Dim section As INISection = value.Copy
 			If mDictionary.ContainsKey(LCase(sectionname)) Then
-				temp.Name = mDictionary(LCase(sectionname)).Name
-				mDictionary(LCase(sectionname)) = temp
+				section.Name = mDictionary(LCase(sectionname)).Name
+				mDictionary(LCase(sectionname)) = section
 			Else
-				temp.Name = sectionname
-				mDictionary.Add(LCase(sectionname),temp)
+				section.Name = sectionname
+				mDictionary.Add(LCase(sectionname),section)
 			End If
 		End Set
 	End Property
@@ -344,17 +344,17 @@ Public Class INIFile
 	''' </summary>
 	Public Overloads Sub Add ( ByVal sectionname As String, ByVal values As INISection, ByVal aftersectionname as String)
 		'add a section after a specified section
-		dim tmp As INISection
+		dim insection As INISection
 		dim pos as integer
-		tmp = Section(sectionname)
+		insection = Section(sectionname)
 		Delete(sectionname)
-		tmp.Add(values)
+		insection.Add(values)
 		' Looked up after the deletion, so the position refers to the shortened list.
 		pos = getIndexOf(aftersectionname)
 		If pos < 0 Then
-			Add(tmp)
+			Add(insection)
 		Else
-			Add(pos + 1, tmp)
+			Add(pos + 1, insection)
 		End If
 	End Sub
 	Public Overloads Sub Add ( ByVal values As INISection, ByVal aftersectionname As String)
@@ -372,26 +372,26 @@ Public Class INIFile
 	''' and C, inserting X at index 1 gives A, X, B, C.
 	''' </summary>
 	Public Overloads Sub Add ( ByVal sectionname As String, ByVal index As Integer, ByVal values As INISection)
-		Dim temp As New Generic.Dictionary(Of String, INISection)
-		Dim templine As Integer = 0
-		Dim tmp As INISection
-		tmp = Section(sectionname)
+		Dim reordered As New Generic.Dictionary(Of String, INISection)
+		Dim nextsection As Integer = 0
+		Dim insection As INISection
+		insection = Section(sectionname)
 		Delete(sectionname)
-		tmp.Add(values)
+		insection.Add(values)
 		If index < 0 OrElse index >= mDictionary.Count Then
 			'index out of bounds, just add it to the end
-			Add(tmp)
+			Add(insection)
 		Else
 			For Each el As String In mDictionary.Keys
-				If templine = index Then
-					temp.Add(LCase(sectionname), tmp)
-					' This extra step keeps templine in line with the inserted key.
-					templine += 1
+				If nextsection = index Then
+					reordered.Add(LCase(sectionname), insection)
+					' This extra step keeps nextsection in line with the inserted key.
+					nextsection += 1
 				End If
-				temp.Add(el, mDictionary(el))
-				templine += 1
+				reordered.Add(el, mDictionary(el))
+				nextsection += 1
 			Next
-			mDictionary = temp
+			mDictionary = reordered
 		End If
 	End Sub
 	Public Sub SortAll
